@@ -4,7 +4,7 @@ Imports System.Timers
 Imports System.ServiceProcess
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Public Class RFZO
+Public Class RFZOServis
     Inherits System.ServiceProcess.ServiceBase
     ''' <summary>
     ''' The 200 ms processing timer is created disabled. AutoReset defaults to true, so it keeps
@@ -149,7 +149,7 @@ Public Class RFZO
     Public Shared Sub Main()
         ' Run blocks until the service stops. The service must be started by the Service Control
         ' Manager for OnStart to be called.
-        System.ServiceProcess.ServiceBase.Run(New System.ServiceProcess.ServiceBase() {New RFZO})
+        System.ServiceProcess.ServiceBase.Run(New System.ServiceProcess.ServiceBase() {New RFZOServis})
     End Sub
 
 

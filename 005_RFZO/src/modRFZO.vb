@@ -14,6 +14,7 @@ Module modRFZO
     Public g_Password As String
     Public g_ApiKey As String
     Public g_HTTPObject As String
+    Public g_RFZOServer As String
     Public mySQLServer As String
     Public myDB As String
     Public mysaPWD As String
@@ -905,7 +906,7 @@ Module modRFZO
             End If
         Next i
         Dim strFILE As String
-        strFILE = System.AppDomain.CurrentDomain.BaseDirectory & "RFZO.INI"
+        strFILE = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RFZO.INI")
         Dim strConfiguration As String, i1 As Long, i2 As Long
         strConfiguration = System.IO.File.ReadAllText(strFILE)
         If strConfiguration <> "" Then
@@ -986,6 +987,14 @@ Module modRFZO
         If g_HTTPObject = "" Then
             g_HTTPObject = "Msxml2.ServerXMLHTTP.6.0"
         End If
+        g_RFZOServer = ""
+        i1 = InStr(1, strConfiguration, " /RFZOServer=", vbBinaryCompare)
+        If i1 > 0 Then
+            i2 = InStr(i1 + 1, strConfiguration, " ", vbBinaryCompare)
+            If i2 > 0 Then
+                g_RFZOServer = (Mid(strConfiguration, CInt(i1 + Len(" /RFZOServer=")), CInt(i2 - i1 - Len(" /RFZOServer="))))
+            End If
+        End If
         g_TimerCheckInterval = 10000
         g_TimerCheckCount = 3
     End Sub
@@ -996,9 +1005,9 @@ Module modRFZO
         GETRFZOInfo = ""
         Select Case sTip
             Case "RFZO", "RFZOOBV"
-                BaseUrl = "https://webapp.rfzo.rs:443/RFZOService/api"
+                BaseUrl = If(g_RFZOServer <> "", g_RFZOServer, "https://webapp.rfzo.rs:443") & "/RFZOService/api"
             Case "RIL"
-                BaseUrl = "https://webapp.rfzo.rs:443/RilService/api"
+                BaseUrl = If(g_RFZOServer <> "", g_RFZOServer, "https://webapp.rfzo.rs:443") & "/RilService/api"
         End Select
         Select Case sTip
             Case "RFZO", "RFZOOBV"

@@ -54,7 +54,7 @@ Namespace RFZOService
             ' The cast is needed because this class exposes the interface member under a different
             ' name. Calling it through the interface sends the wrapper built above.
             Dim retVal As RFZO.RFZOService.GetInsuranceDataFResponse = CType(Me,RFZO.RFZOService.RzzoService).GetInsuranceDataF(inValue)
-            Return retVal.@return
+            Return retVal.[return]
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
@@ -66,7 +66,7 @@ Namespace RFZOService
             Dim inValue As RFZO.RFZOService.GetInsuranceDataLRequest = New RFZO.RFZOService.GetInsuranceDataLRequest()
             inValue.zk = zk
             Dim retVal As RFZO.RFZOService.GetInsuranceDataLResponse = CType(Me,RFZO.RFZOService.RzzoService).GetInsuranceDataL(inValue)
-            Return retVal.@return
+            Return retVal.[return]
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
@@ -81,7 +81,7 @@ Namespace RFZOService
         Public Function CheckConnection() As Boolean
             Dim inValue As RFZO.RFZOService.CheckConnectionRequest = New RFZO.RFZOService.CheckConnectionRequest()
             Dim retVal As RFZO.RFZOService.CheckConnectionResponse = CType(Me,RFZO.RFZOService.RzzoService).CheckConnection(inValue)
-            Return retVal.@return
+            Return retVal.[return]
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
@@ -97,7 +97,7 @@ Namespace RFZOService
             Dim inValue As RFZO.RFZOService.GetInsuranceDataFObvRequest = New RFZO.RFZOService.GetInsuranceDataFObvRequest()
             inValue.req = req
             Dim retVal As RFZO.RFZOService.GetInsuranceDataFObvResponse = CType(Me,RFZO.RFZOService.RzzoService).GetInsuranceDataFObv(inValue)
-            Return retVal.@return
+            Return retVal.[return]
         End Function
     End Class
 End Namespace
