@@ -54,7 +54,7 @@ Public Class DBFileEI
             'za zapisivanje binarnog zapisa koristimo konekciju tipa Provider=Sqloledb jer OLE DB provider nije uspeo da upise promene
             '(samo u Vuzna bazu! u N4 je sve u redu) 14.04.2014. 
             On Error Resume Next
-            connOleDB = New System.Data.OleDb.OleDbConnection(sConnString)
+            connOleDB = New OleDb.OleDbConnection(sConnString)
             connOleDB.Open()
             If Err.Number = 0 Then
 
@@ -145,7 +145,7 @@ Public Class DBFileEI
                                     cmd = New OleDb.OleDbCommand("UPDATE " & sTableName & " SET " & sFieldName & " = (?) WHERE " & sPKValAndLb, connOleDB)
 
                                 Else
-                                    cmd = New OleDb.OleDbCommand("INSERT INTO " & sTableName & " (" & sPKNames & "," & sFieldName & ") VALUES (" & sPKValues & ",(?))", connOleDB)
+                                    cmd = New OleDb.OleDbCommand("INSERT INTO " & sTableName & " (" & Replace(sPKNames, ";", ",") & "," & sFieldName & ") VALUES (" & Join(sPKValuesOrdinal, ",") & ",(?))", connOleDB)
                                 End If
                                 If Err.Number <> 0 Then
                                     sError = Err.Description
@@ -402,17 +402,17 @@ d:
         Else
             dDate = "01.01.1900"
             On Error Resume Next
-            dDate = CDate(Format(CDate(sDate), "dd.MM.yyyy HH:mm:ss"))
+            dDate = CDate(Strings.Format(CDate(sDate), "dd.MM.yyyy HH:mm:ss"))
 
             If Err.Number <> 0 Then
                 Err.Clear()
-                dDate = CDate(Format(sDate, "dd.MM.yyyy HH:mm:ss"))
+                dDate = CDate(Strings.Format(sDate, "dd.MM.yyyy HH:mm:ss"))
             End If
             On Error GoTo 0
             If dDate = "01.01.1900" Then
                 If InStr(sDate, "/") > 0 Then sDate = zrWord(sDate, 2, "/") & "." & zrWord(sDate, 1, "/") & "." & zrWord(sDate, 3, "/")
             Else
-                sDate = Format(dDate, "dd.MM.yyyy HH:mm:ss")
+                sDate = Strings.Format(dDate, "dd.MM.yyyy HH:mm:ss")
             End If
         End If
         s2 = Right("00" & DatePart("h", sDate), 2) & ":" & Right("00" & DatePart("n", sDate), 2) & ":" & Right("00" & DatePart("s", sDate), 2)

@@ -228,7 +228,7 @@ Public Class KZO
                 rs.Fields("Greska").Value = Err.Number & " Insert card."
                 zrSetDefaultValues(rs)
                 rs.Update()
-            End If
+            Else
             Err.Clear()
 
             rs.Fields("StatusZahteva").Value = 1
@@ -379,6 +379,7 @@ Public Class KZO
             ' UP is always written as an empty string.
             rs.Fields("UP").Value = ""
             rs.Update()
+            End If
             On Error GoTo 0
         End If
         ' The recordset is returned in every case, whether or not the card steps succeeded. After

@@ -22,7 +22,7 @@ Public Class Connection
         If _state <> 0 Then Throw Ado.Fail(3705, "Operation is not allowed when the object is open.")
         If ConnectionString <> "" Then Me.ConnectionString = ConnectionString
         Dim b As New MySqlConnectionStringBuilder With {.SslMode = MySqlSslMode.None, .TreatTinyAsBoolean = False,
-            .ConvertZeroDateTime = True, .UseAffectedRows = False, .GuidFormat = MySqlGuidFormat.None,
+            .ConvertZeroDateTime = True, .UseAffectedRows = False, .GuidFormat = MySqlGuidFormat.None, .NoBackslashEscapes = True,
             .ConnectionTimeout = CUInt(Math.Max(ConnectionTimeout, 0))}
         Dim hasServer As Boolean
         For Each part In Me.ConnectionString.Split(";"c)
