@@ -7,12 +7,6 @@ Module modCode2Code
     Dim m_MapIndex As Long
     Dim m_blnDC As Boolean
     ''' <summary>
-    ''' map and mapDC are read at (m_MapIndex, m_DestCol, slot). m_blnDC selects mapDC instead of
-    ''' map. A negative entry means that no prefix character is added.
-    ''' </summary>
-    Dim map(,,) As Long
-    Dim mapDC(,,) As Long
-    ''' <summary>
     ''' Source holds each character as two chars, the low byte and then the high byte. For example
     ''' "ž" (U+017E) arrives as &amp;H7E followed by 1. The pairs dž, lj and nj become the single
     ''' letters X/x, Q/q and W/w. An empty Source returns an empty string.

@@ -19,7 +19,7 @@ Partial Module modCode2Code
             ' A "<<NoConv:" segment is copied verbatim without the marker or its closing ">>".
             ' Without a closing ">>" the marker is converted as ordinary text.
             If Mid(Source, S1, 9) = "<<NoConv:" Then
-                If InStr(S1 + 9, Source, ">>") > S1 Then
+                If InStr(CInt(S1 + 9), Source, ">>") > S1 Then
                     For AscS = S1 + 9 To L
                         If Mid(Source, AscS, 2) = ">>" Then
                             ' S1 now points past ">>", and that character is converted in this

@@ -1,16 +1,4 @@
 Partial Module modCode2Code
-    ''' <summary>
-    ''' m_MapIndex selects a table in map and m_DestCol a column in it. A zero m_MapIndex turns
-    ''' markers off in every conversion in this module.
-    ''' </summary>
-    Private m_DestCol&, m_MapIndex&
-
-    ''' <summary>
-    ''' The third index picks the marker kind. 1 is the byte written after each letter in UTF-16
-    ''' byte output, and 2 is the character put in front of each letter in text output. A negative
-    ''' entry means no marker.
-    ''' </summary>
-    Private map&(,,)
 
 
     '=============================================================================================================
@@ -193,7 +181,7 @@ Partial Module modCode2Code
                             ' a map, or with a negative entry, the high byte stays zero.
                             If m_MapIndex Then
                                 If map(m_MapIndex, m_DestCol, 1) >= 0 Then
-                                    ret = ret & ChrW$(map(m_MapIndex, m_DestCol, 1))
+                                    ret = ret & ChrW(map(m_MapIndex, m_DestCol, 1))
                                 Else
                                     ret = ret & vbNullChar
                                 End If
@@ -210,10 +198,10 @@ Partial Module modCode2Code
                         Case &H17A: ret = "d" & vbNullChar & "~" & ChrW(1)
                         Case &H2122: ret = "l" & vbNullChar & "j" & vbNullChar   'SB4 переводится в lj (очень ошибочно)
                         Case Else:
-                            ret = ChrW$(GetAdequateAscii(uni, &H143, 0, 0, 0, 0, 0))
+                            ret = ChrW(GetAdequateAscii(uni, &H143, 0, 0, 0, 0, 0))
                             If m_MapIndex Then
                                 If map(m_MapIndex, m_DestCol, 1) >= 0 Then
-                                    ret = ret & ChrW$(map(m_MapIndex, m_DestCol, 1))
+                                    ret = ret & ChrW(map(m_MapIndex, m_DestCol, 1))
                                 Else
                                     ret = ret & vbNullChar
                                 End If
@@ -224,10 +212,10 @@ Partial Module modCode2Code
 
 
                 Case Else
-                    ret = ChrW$(GetAdequateAscii(uni, -1, 0, 0, 0, 0, 0))
+                    ret = ChrW(GetAdequateAscii(uni, -1, 0, 0, 0, 0, 0))
                     If m_MapIndex Then
                         If map(m_MapIndex, m_DestCol, 1) >= 0 Then
-                            ret = ret & ChrW$(map(m_MapIndex, m_DestCol, 1))
+                            ret = ret & ChrW(map(m_MapIndex, m_DestCol, 1))
                         Else
                             ret = ret & vbNullChar
                         End If

@@ -8,11 +8,6 @@ Partial Module modCode2Code
     Public Const DEF_WHEEL_1_DIGITS_ONLY As String = "1357924680"
     Public Const DEF_WHEEL_2_DIGITS_ONLY As String = "098127634"
 
-    Enum TextType
-        TextTypeText
-        TextTypeBmp
-        TextTypeUnicode
-    End Enum
 
     Private UNICODEHEADER As String
     Private UTF8HEADER As String

@@ -5,8 +5,6 @@ Imports System.Security.Cryptography.X509Certificates
 
 Partial Module modTorneVo
 
-    Public Const IZISRSPRODUCTIONURL As String = "https://10.166.115.3:9999"
-    Public Const IZISRSTESTURL As String = "https://10.166.115.25:9999"
 
     Function PosaljiERezultat(ByRef rsERezultat As ADODB.Recordset)
 
@@ -264,7 +262,7 @@ Partial Module modTorneVo
         Kill(g_LogFile)
         On Error GoTo 0
 
-        g_INIPath = AppDomain.CurrentDomain.BaseDirectory & "TorneVo.INI"
+        g_INIPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TorneVo.INI")
         g_INI = System.IO.File.ReadAllText(g_INIPath) & vbCrLf & "[]"
 
         SQLServer = 1
@@ -394,6 +392,8 @@ Partial Module modTorneVo
         Else
             sTest = "N"
         End If
+        sTemp = msSegment(sSegment, "IZISRSURL=", vbCrLf, False, 0)
+        If sTemp <> "" Then IZISRSURL = sTemp
 
         WF(g_LogFile, Now & " Počeo... TestRežim=" & sTest & " NumberDecimalSeparator= " & g_NumberDecimalSeparator & " DateFormat= " & g_DateFormat & " TimeFormat= " & g_TimeFormat)
     End Sub

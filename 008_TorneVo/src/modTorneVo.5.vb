@@ -262,7 +262,7 @@ Partial Module modTorneVo
                 s = s & "," & GetJSONStr("validatedBy", Trim(zrNz(rs.Fields("Prefiks").Value, "") & " " & zrNz(rs.Fields("Potpis").Value, "") & " " & zrNz(rs.Fields("Sufiks").Value, "")), True, modCode2Code.TextType.LAT1250)
                 ' Val takes the leading number, so "12AB" gives 12 and an empty or non-numeric
                 ' order number gives 0.
-                s = s & "," & GetJSONStr("orderId", Val(zrNz(rs.Fields("BrojUputa").Value, "")), False, modCode2Code.TextType.LAT1250)
+                s = s & "," & GetJSONStr("orderId", Val(zrNz(rs2.Fields("BrojUputa").Value, "")), False, modCode2Code.TextType.LAT1250)
                 s = s & "," & GetJSONStr("userId", g_sIZISRSUserID, False, modCode2Code.TextType.LAT1250)
                 ' The results array is written by hand, so its brackets must stay paired with the
                 ' closing "]" below.

@@ -213,9 +213,9 @@ Partial Module modMedicRez
                             If g_XMLLogFolder <> "" Then
                                 ' The copy in the XML log folder is written only when that folder
                                 ' is set, and it uses the same file name as the export.
-                                StringToFile(g_XMLLogFolder & "\" & sFileName, sResults, False)
+                                modTorneVo.StringToFile(g_XMLLogFolder & "\" & sFileName, sResults, False)
                             End If
-                            StringToFile(sFileResults, sResults, False)
+                            If modTorneVo.StringToFile(sFileResults, sResults, False) <> "" Then sIIDs = ""
                         End If
                     End If
 
@@ -302,7 +302,7 @@ Partial Module modMedicRez
         Kill(g_LogFile)
         On Error GoTo 0
 
-        g_INIPath = System.AppDomain.CurrentDomain.BaseDirectory & "MedicRez.INI"
+        g_INIPath = IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "MedicRez.INI")
         ' The trailing "[]" gives the last INI section a closing "[", so the msSegment reads below
         ' stop there as they do for the other sections.
         g_INI = System.IO.File.ReadAllText(g_INIPath) & vbCrLf & "[]"
