@@ -24,7 +24,7 @@ Public Class HELUPU
         ' Without protocol or port the timer never starts; the service stays running idle.
         If g_Protocol = "" Then Return
 
-        If g_LocalPort = "" Then Return
+        If g_RemotePort = "" Then Return
 
         mvTimer.Interval = 1000
         mvTimer.Enabled = True

@@ -102,7 +102,7 @@ Partial Module modTelreNix
 
 
     '------------------------------------------------------------------------------------------
-    Public Function zrNz(ByVal zrNzExpr As String, Optional ByVal zrNzIfNull As String = "") As String
+    Public Function zrNz(ByVal zrNzExpr As Object, Optional ByVal zrNzIfNull As String = "") As String
         '------------------------------------------------------------------------------------------
 
         If zrNzExpr Is Nothing Then

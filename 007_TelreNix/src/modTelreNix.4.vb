@@ -90,7 +90,7 @@ Partial Module modTelreNix
         On Error GoTo 0
 
         ''Citanje INI parametara
-        g_INIPath = AppDomain.CurrentDomain.BaseDirectory & "TELRENIX.INI"
+        g_INIPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TELRENIX.INI")
         ' The trailing "[]" gives the last section a closing "[" so msSegment can find its end
         ' like any other section.
         g_INI = File.ReadAllText(g_INIPath) & vbCrLf & "[]"
