@@ -5,6 +5,7 @@ Imports Newtonsoft.Json.Linq
 
 Public Module JsonExtensions
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function FindTokens(ByVal containerToken As JToken, ByVal name As String) As List(Of JToken)
         Dim matches As New List(Of JToken)()
         FindTokens(containerToken, name, matches)

@@ -648,7 +648,7 @@ Izlaz:
                 sSQL = sSQL & " VALUES("
 
                 With rsRez
-                    sSQL = sSQL & .Fields("IID").Value & "," & .Fields("IID").Value & ",'" & zrSqlStr(.Fields("EksID").Value) & "','" & zrSqlStr(.Fields("Broj").Value) & "'," &
+                    sSQL = sSQL & .Fields("IID").Value & "," & .Fields("ELabBroj").Value & ",'" & zrSqlStr(.Fields("EksID").Value) & "','" & zrSqlStr(.Fields("Broj").Value) & "'," &
                     zrSqlDate(.Fields("Datum").Value, SQLServer) & ",'" & zrSqlStr(.Fields("Sadrzaj").Value) & "','" & zrSqlStr(.Fields("Status").Value) & "'," &
                     zrSqlDate(Now, SQLServer) & ",NULL,'','','" & zrSqlStr(.Fields("JMBG").Value) & "'," &
                     "'" & zrSqlStr(.Fields("BebaBroj").Value) & "','" & zrSqlStr(.Fields("EksIDPacijenta").Value) & "','" & zrSqlStr(.Fields("EksIDPosete").Value) & "','" & zrSqlStr(.Fields("BZK").Value) & "','" & zrSqlStr(.Fields("LBO").Value) & "'," &
@@ -1723,10 +1723,10 @@ Pokusaj:
         End If
 
         While loi < lOr
-            p1 = InStr(lPos, segFrom, segBegin)
+            p1 = InStr(CInt(lPos), segFrom, segBegin)
             If p1 = 0 Then GoTo ProveriExit
             p1 = p1 + L1
-            p2 = InStr(p1, segFrom, segEnd)
+            p2 = InStr(CInt(p1), segFrom, segEnd)
 
             If p2 = 0 Then GoTo ProveriExit
             loi = loi + 1
@@ -1842,7 +1842,7 @@ ProveriExit:
         On Error GoTo 0
 
 
-        g_INIPath = System.AppDomain.CurrentDomain.BaseDirectory & "MedicUPU.INI"
+        g_INIPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MedicUPU.INI")
 
         sPom0 = File.ReadAllText(g_INIPath)
         ' The appended "[" gives the last section a terminator for msSegment. The vbNewLine added
@@ -2073,6 +2073,7 @@ ProveriExit:
             lTimeMais = NoviUputi()
 
             WF(g_LogFile, "Po zavrsetku NoviUputi = " & lTimeMais)
+            NoviObrisaniUputi()
 
             CloseConn()
             g_bConnOpen = False
@@ -2196,6 +2197,7 @@ ProveriExit:
         If Err.Number Then
             WF(g_LogFile, "Posle reader.ReadToEnd " & Err.Description)
         End If
+        response.Close()
 
         Err.Clear()
         JSONObject = JObject.Parse(sPom)
@@ -2257,6 +2259,7 @@ ProveriExit:
             If Err.Number Then
                 WF(g_LogFile, "Posle reader.ReadToEnd " & Err.Description)
             End If
+            response.Close()
 
             If sPom <> "" Then
 
@@ -2334,6 +2337,37 @@ ProveriExit:
 
         Return lTotalPom
 
+    End Function
+
+    ''' <summary>
+    ''' Fetches deleted referrals from WebAddressObrisanihUputa the way NoviUputi fetches new ones:
+    ''' total_rows first, then the rows beyond g_lTotalRowsObrisanih, handed to UpisiObrisanUput.
+    ''' </summary>
+    Public Function NoviObrisaniUputi() As Long
+        Dim wc As New WebClient(), sPom As String, sTotalRows As String = "0", jRows As JToken, rs As ADODB.Recordset
+        wc.Headers.Add("Authorization", "Basic " + Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(g_WebUserName & ":" & g_WebPassword)))
+
+        On Error Resume Next
+        sTotalRows = Val(CStr(JObject.Parse(wc.DownloadString(g_WebAddressObrisanihUputa)).SelectToken("total_rows")))
+        If Err.Number Then WF(g_LogFile, "Obrisani uputi: " & Err.Description)
+        On Error GoTo 0
+        WF(g_LogFile, CStr(Now()) & " TotalRowsObrisanih=" & sTotalRows)
+        If Val(sTotalRows) <= g_lTotalRowsObrisanih Then Return 0
+
+        sPom = wc.DownloadString(Replace(g_WebAddressObrisanihUputa, "&limit=0", "&limit=" & (Val(sTotalRows) - g_lTotalRowsObrisanih)))
+        StringToFile(g_LogFolderObrisaniUputi & "\" & Format(Now(), "yyyyMMddHHmmssffff") & ".TXT", sPom, False)
+        jRows = JObject.Parse(sPom)("rows")
+        NoviObrisaniUputi = UpisiObrisanUput(jRows)
+
+        Do While Not OpenConn()
+            Threading.Thread.Sleep(200)
+        Loop
+        rs = zrGetRs(conn, "SELECT Parametar,Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRowsObrisanih'", , 1, , , True)
+        rs.Fields("Vrednost").Value = sTotalRows
+        rs.UpdateBatch()
+        rs.Close()
+        g_lTotalRowsObrisanih = Val(sTotalRows)
+        CloseConn()
     End Function
 
 End Module

@@ -453,7 +453,6 @@ Ponovo:
         End With
         On Error Resume Next
 PonovoOtvori:
-        lCnt = 0
         rsLock.Open("SELECT Tabela,Vrednost FROM " & Path & " WHERE Tabela='" & Replace(Table, "'", "''") & "'")
         ' Each failure is logged, the recordset is closed, and the open is retried after a random
         ' pause of 1 to 5 ms.
@@ -951,10 +950,10 @@ PonovoOtvori:
             segEnd = UCase(segEnd)
         End If
         Do While c < OgSegmentOrder
-            p = InStr(cPos, segFrom, segBegin)
+            p = InStr(CInt(cPos), segFrom, segBegin)
             If p = 0 Then Exit Function
             p = p + l_b
-            p2 = InStr(p, segFrom, segEnd)
+            p2 = InStr(CInt(p), segFrom, segEnd)
             If p2 = 0 Then Exit Function
             c = c + 1
             cPos = p2 + l_e
@@ -1047,7 +1046,7 @@ PonovoOtvori:
         Kill(g_LogFile)
         On Error GoTo 0
 
-        g_INIPath = System.AppDomain.CurrentDomain.BaseDirectory & "IZISUPU.INI"
+        g_INIPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IZISUPU.INI")
         g_INI = File.ReadAllText(g_INIPath)
         ' A trailing "[" closes the last section, so msSegment, which reads up to the next "[",
         ' can find it.
@@ -1267,6 +1266,14 @@ PonovoOtvori:
 
         NoviUputi()
 
+        ' Deleted referrals: the items of the reply go to UpisiObrisanUput.
+        Dim jObrisani As JToken = Nothing
+        On Error Resume Next
+        jObrisani = JObject.Parse(New System.Net.WebClient().DownloadString(g_WebAddressObrisanihUputa))("items")
+        If Err.Number Then WF(g_LogFile, Format(Now, "yyyyMMddHHmmss") & " Obrisani uputi Err.Number=" & Err.Number & " - " & Err.Description)
+        On Error GoTo 0
+        If Not jObrisani Is Nothing Then UpisiObrisanUput(jObrisani)
+
         CloseConn()
         g_bConnOpen = False
 
@@ -1314,7 +1321,7 @@ PonovoOtvori:
 
         ' The first request asks for everything after the last stored key. Its reply is used only
         ' to learn the highest key available.
-        sAdr = Replace(g_WebAddress, "?p_from=0&pto=", "?p_from=" & Val(g_lTotalRows) + 1 & "&p_to=")
+        sAdr = Replace(g_WebAddress, "?p_from=0&p_to=", "?p_from=" & Val(g_lTotalRows) + 1 & "&p_to=")
 
         On Error Resume Next
         wRequest = System.Net.WebRequest.Create(sAdr)
@@ -1421,6 +1428,7 @@ PonovoOtvori:
             End If
             contents = ""
             contents = reader.ReadToEnd()
+            wResponse.Close()
             If contents <> "" Then
                 sTime = Format(Now, "yyyyMMddHHmmssffff")
                 If g_bLog = True Then
