@@ -115,14 +115,15 @@ Public Class Field
         End Get
     End Property
 
-    ''' <summary>The value converted to this field's type as ADO converts a Variant; a Field gives its Value.</summary>
+    ''' <summary>The value converted to this field's type as ADO converts a Variant; a Field gives its Value.
+    ''' Nothing is COM's Empty: it becomes the type's empty value ("", 0, the zero date), not Null.</summary>
     Private Function Coerce(v As Object) As Object
         If TypeOf v Is Field Then v = CType(v, Field).Value
-        If v Is Nothing OrElse IsDBNull(v) Then Return DBNull.Value
+        If IsDBNull(v) Then Return DBNull.Value
         Try
             Select Case Type
                 Case DataTypeEnum.adBSTR, DataTypeEnum.adChar, DataTypeEnum.adWChar, DataTypeEnum.adVarChar, DataTypeEnum.adLongVarChar, DataTypeEnum.adVarWChar, DataTypeEnum.adLongVarWChar
-                    Dim s = CStr(v)
+                    Dim s = "" & CStr(v)
                     If DefinedSize > 0 AndAlso s.Length > DefinedSize Then Throw New OverflowException()
                     Return s
                 Case DataTypeEnum.adSmallInt, DataTypeEnum.adTinyInt : Return CShort(v)

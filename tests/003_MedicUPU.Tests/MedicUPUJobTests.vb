@@ -13,8 +13,10 @@ Public Class MedicUPUJobTests
     Public Sub New()
         ' PreuzetiUputiPath / PreuzetiObrisaniUputiPath of the INI are relative to the service's folder.
         Environment.CurrentDirectory = Bin
-        Directory.CreateDirectory(Path.Combine(Bin, "PreuzetiUputi"))
-        Directory.CreateDirectory(Path.Combine(Bin, "PreuzetiObrisaniUputi"))
+        For Each d In {"PreuzetiUputi", "PreuzetiObrisaniUputi"}
+            If Directory.Exists(Path.Combine(Bin, d)) Then Directory.Delete(Path.Combine(Bin, d), True)
+            Directory.CreateDirectory(Path.Combine(Bin, d))
+        Next
         Exec("DELETE FROM EUputSadrzaj WHERE IIDEUputa IN (SELECT IID FROM EUput WHERE EksID LIKE '99000%')",
              "DELETE FROM EUput WHERE EksID LIKE '99000%'", "DELETE FROM Lekar WHERE EksID='9977'",
              "DELETE FROM Odeljenje WHERE EksID='9912'", "DELETE FROM Dijagnoza WHERE Dijagnoza LIKE 'Z99%'",
