@@ -453,6 +453,7 @@ Ponovo:
         End With
         On Error Resume Next
 PonovoOtvori:
+        lCnt = 0
         rsLock.Open("SELECT Tabela,Vrednost FROM " & Path & " WHERE Tabela='" & Replace(Table, "'", "''") & "'")
         ' Each failure is logged, the recordset is closed, and the open is retried after a random
         ' pause of 1 to 5 ms.

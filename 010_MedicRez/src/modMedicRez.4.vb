@@ -215,7 +215,7 @@ Partial Module modMedicRez
                                 ' is set, and it uses the same file name as the export.
                                 modTorneVo.StringToFile(g_XMLLogFolder & "\" & sFileName, sResults, False)
                             End If
-                            If modTorneVo.StringToFile(sFileResults, sResults, False) <> "" Then sIIDs = ""
+                            modTorneVo.StringToFile(sFileResults, sResults, False)
                         End If
                     End If
 

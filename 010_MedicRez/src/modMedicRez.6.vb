@@ -49,12 +49,12 @@ Partial Module modMedicRez
                 sStr = zrTrim(sStr & vbCrLf & sHPNapomene, " " & vbCrLf & " ; ;" & vbCrLf, ";", False)
             End If
 
-            ' orderId is the number of this referral (vPosetaUput), the file's BrojUputa.
+            ' orderId is the number of this referral (vPosetaUput), as 008 gives it.
             Dim x As New XElement("labResult", _
                 New XElement("remark", sStr), _
                 New XElement("finish", IIf(rs.Fields("BHMKontrolisane").Value = "4", "Y", "N")), _
                 New XElement("validatedBy", Trim(zrNz(rs.Fields("Prefiks").Value, "") & " " & zrNz(rs.Fields("Potpis").Value, "") & " " & zrNz(rs.Fields("Sufiks").Value, ""))), _
-                New XElement("orderId", zrNz(rs2.Fields("BrojUputa").Value, "")), _
+                New XElement("orderId", Val(zrNz(rs2.Fields("BrojUputa").Value, ""))), _
                 DodajParametarskuXML(sIIDPA, sIIDPAHP))
             s = "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & x.ToString()
 
@@ -116,7 +116,7 @@ Partial Module modMedicRez
                                 zrNz(.Fields("VrednostN").Value, CStr(0)), _
                                 "" & .Fields("VrednostT").Value, "" & .Fields("Napomena").Value, _
                                 "" & .Fields("PrintVrednost").Value, "" & .Fields("StilStampeNule").Value, _
-                                "" & .Fields("ObavezanUnos").Value, g_DefLang, g_ZamenaTackeZarezomPriStampiLabRezultata)), _
+                                "" & .Fields("ObavezanUnos").Value, "", g_ZamenaTackeZarezomPriStampiLabRezultata)), _
                             New XElement("format", sKriticanN), _
                             New XElement("unit_of_measurement", "" & .Fields("JM").Value), _
                             New XElement("critical_value", sPrintVrednost), _

@@ -7,13 +7,6 @@ Public Class HELUPUTests
 
     Private ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
 
-    Private Function Vrednost(cn As ADODB.Connection, sql As String) As String
-        Dim rs As New ADODB.Recordset
-        rs.Open(sql, cn)
-        Vrednost = "" & rs.Fields(0).Value
-        rs.Close()
-    End Function
-
     <Fact>
     Public Sub OnStartSendsOneVisitsResultsToThePeer()
         File.Copy(Path.Combine(Bin, "data", "TELRENIX.INI"), Path.Combine(Bin, "TELRENIX.INI"), True)
@@ -21,21 +14,17 @@ Public Class HELUPUTests
         For Each d In {primljeno, Path.Combine(Bin, "LOGREZ"), Path.Combine(Bin, "LOGREZMSG")}
             If Directory.Exists(d) Then Directory.Delete(d, True)
         Next
-        Dim cn As New ADODB.Connection
-        cn.Open("Provider=Sqloledb;Initial Catalog=HELUPU;Server=127.0.0.1,53306;UID=sa;PWD=NexT2026")
-        For Each s In {"DELETE FROM Poseta", "DELETE FROM ProtokolPrijema", "DELETE FROM PosetaAnaliza", "DELETE FROM PosetaAnalizaHemPar",
-                "DELETE FROM EUput", "DELETE FROM Lekar", "DELETE FROM Odeljenje", "DELETE FROM Korisnik", "DELETE FROM Analiza", "DELETE FROM HemPar",
-                "INSERT INTO ProtokolPrijema (IID, Datum) VALUES (2101, NOW())",
-                "INSERT INTO Lekar (Lekar, PrezimeIme, JMBG) VALUES ('L21', 'Jovanovic Ana', '0101975715001')",
-                "INSERT INTO Odeljenje (Odeljenje, Naziv) VALUES ('O21', 'Interno')",
-                "INSERT INTO Analiza (Analiza, Naziv, ZURZZOSifra) VALUES ('A21', 'Kreatinin', 'Z21')",
-                "INSERT INTO HemPar (HemPar, Naziv, NumFormat, PrirodaVrednosti) VALUES ('H21', 'Kreatinin', '0', 'N')",
-                "INSERT INTO Poseta (IID, IIDProtokola, BrojUputa, LekarUputa, OdeljenjeUputa, Prezime, Ime) VALUES (2101, 2101, 'U2101', 'L21', 'O21', 'Ilic', 'Vera')",
-                "INSERT INTO PosetaAnaliza (IID, IIDPosete, Analiza, Kolicina, VremeAddNew) VALUES (2101, 2101, 'A21', 1, NOW() - INTERVAL 1 DAY)",
+        Exec("HELUPU", "DELETE FROM Poseta; DELETE FROM ProtokolPrijema; DELETE FROM PosetaAnaliza; DELETE FROM PosetaAnalizaHemPar;" &
+                "DELETE FROM EUput; DELETE FROM Lekar; DELETE FROM Odeljenje; DELETE FROM Korisnik; DELETE FROM Analiza; DELETE FROM HemPar;" &
+                "INSERT INTO ProtokolPrijema (IID, Datum) VALUES (2101, NOW());" &
+                "INSERT INTO Lekar (Lekar, PrezimeIme, JMBG) VALUES ('L21', 'Jovanovic Ana', '0101975715001');" &
+                "INSERT INTO Odeljenje (Odeljenje, Naziv) VALUES ('O21', 'Interno');" &
+                "INSERT INTO Analiza (Analiza, Naziv, ZURZZOSifra) VALUES ('A21', 'Kreatinin', 'Z21');" &
+                "INSERT INTO HemPar (HemPar, Naziv, NumFormat, PrirodaVrednosti) VALUES ('H21', 'Kreatinin', '0', 'N');" &
+                "INSERT INTO Poseta (IID, IIDProtokola, BrojUputa, LekarUputa, OdeljenjeUputa, Prezime, Ime) VALUES (2101, 2101, 'U2101', 'L21', 'O21', 'Ilic', 'Vera');" &
+                "INSERT INTO PosetaAnaliza (IID, IIDPosete, Analiza, Kolicina, VremeAddNew) VALUES (2101, 2101, 'A21', 1, NOW() - INTERVAL 1 DAY);" &
                 "INSERT INTO PosetaAnalizaHemPar (IID, IIDPoseteAnalize, HemPar, Izmeren, Kontrolisan, VremeKontrole, VrednostN, JM) " &
-                "VALUES (2101, 2101, 'H21', '4', '4', NOW() - INTERVAL 1 HOUR, 88, 'umol/L')"}
-            cn.Execute(s)
-        Next
+                "VALUES (2101, 2101, 'H21', '4', '4', NOW() - INTERVAL 1 HOUR, 88, 'umol/L')")
 
         Dim peer As New LabPeer.LabPeerServer(58002, primljeno, "accept")
         peer.Start()
@@ -47,7 +36,7 @@ Public Class HELUPUTests
         Dim p = Process.Start(psi)
         Try
             Dim kraj = Now.AddSeconds(30)
-            Do While Now < kraj AndAlso Vrednost(cn, "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=2101") <> "E"
+            Do While Now < kraj AndAlso Scalar("HELUPU", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=2101") <> "E"
                 Threading.Thread.Sleep(200)
             Loop
             Threading.Thread.Sleep(1000)
@@ -63,8 +52,7 @@ Public Class HELUPUTests
         Assert.StartsWith("PID|||0||Ilic^Vera^", seg(1))
         Assert.StartsWith("OBR|1|U2101|A21|Z21|", seg(4))
         Assert.StartsWith("OBX|1|NM|A21_H21^H21||88|umol/L|", seg(5))
-        Assert.Equal("E", Vrednost(cn, "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=2101"))
-        Assert.Equal("E", Vrednost(cn, "SELECT Tag FROM PosetaAnalizaHemPar WHERE IID=2101"))
-        cn.Close()
+        Assert.Equal("E", Scalar("HELUPU", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=2101"))
+        Assert.Equal("E", Scalar("HELUPU", "SELECT Tag FROM PosetaAnalizaHemPar WHERE IID=2101"))
     End Sub
 End Class

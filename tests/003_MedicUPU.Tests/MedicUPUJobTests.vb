@@ -6,7 +6,7 @@ Imports ReferralService
 ' and the referral stand-in on the port of MedicUPU.INI, with that INI's user and password.
 Public Class MedicUPUJobTests
     Private Const User As String = "medicupu", Password As String = "Uput2026", Port As Integer = 58003
-    Private Const ConnStr As String = "Provider=Sqloledb;Initial Catalog=MedicUPU;Server=127.0.0.1,53306;UID=sa;PWD=NexT2026"
+    Private Const Db As String = "MedicUPU"
     Private ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly Uputi As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "uputi")
 
@@ -17,29 +17,29 @@ Public Class MedicUPUJobTests
             If Directory.Exists(Path.Combine(Bin, d)) Then Directory.Delete(Path.Combine(Bin, d), True)
             Directory.CreateDirectory(Path.Combine(Bin, d))
         Next
-        Exec("DELETE FROM EUputSadrzaj WHERE IIDEUputa IN (SELECT IID FROM EUput WHERE EksID LIKE '99000%')",
-             "DELETE FROM EUput WHERE EksID LIKE '99000%'", "DELETE FROM Lekar WHERE EksID='9977'",
-             "DELETE FROM Odeljenje WHERE EksID='9912'", "DELETE FROM Dijagnoza WHERE Dijagnoza LIKE 'Z99%'",
-             "DELETE FROM Vid WHERE Vid='099'", "DELETE FROM Analiza WHERE Analiza LIKE '99%'",
+        Exec(Db, "DELETE FROM EUputSadrzaj WHERE IIDEUputa IN (SELECT IID FROM EUput WHERE EksID LIKE '99000%');" &
+             "DELETE FROM EUput WHERE EksID LIKE '99000%'; DELETE FROM Lekar WHERE EksID='9977';" &
+             "DELETE FROM Odeljenje WHERE EksID='9912'; DELETE FROM Dijagnoza WHERE Dijagnoza LIKE 'Z99%';" &
+             "DELETE FROM Vid WHERE Vid='099'; DELETE FROM Analiza WHERE Analiza LIKE '99%';" &
              "DELETE FROM GeneralSekcijaParametara WHERE Parametar LIKE 'EUputTotalRows%'")
     End Sub
 
     <Fact>
     Public Sub TickDownloadsReferralsAndCodeLists()
         ' 9901 covers 9902: of 9901, 9902, 9903 only 9901 and 9903 are stored.
-        Exec("INSERT INTO Analiza(Analiza,SNexT) VALUES('9901','<::ObuhvataUputneAnalize:=:9902::>')")
+        Exec(Db, "INSERT INTO Analiza(Analiza,SNexT) VALUES('9901','<::ObuhvataUputneAnalize:=:9902::>')")
         Tick(Uputi, "", Password)
 
-        Dim iid As Integer = CInt(Scalar("SELECT IID FROM EUput WHERE EksID='9900001'"))
+        Dim iid As Integer = CInt(Scalar(Db, "SELECT IID FROM EUput WHERE EksID='9900001'"))
         Assert.Equal("-" & iid & "|9900001|01.12.2026|Petrović|Ana|01.01.1990|Ž|12345678901|11111111111|099|Test interna|9912|Ilić Jovan|Z99.9|DRMEDIC",
-                     Scalar("SELECT CONCAT_WS('|',ELabBroj,Broj,DATE_FORMAT(Datum,'%d.%m.%Y'),Prezime,Ime,DATE_FORMAT(DatumRodjenja,'%d.%m.%Y'),Pol,BZK,LBO,Vid,NazivOdeljenja,EksIDOdeljenja,PrezimeImeLekara,Dijagnoza,EMetod) FROM EUput WHERE IID=" & iid))
-        Assert.Equal("9901,9903", Scalar("SELECT GROUP_CONCAT(Analiza ORDER BY Analiza) FROM EUputSadrzaj WHERE IIDEUputa=" & iid))
-        Assert.Equal("4|9904", Scalar("SELECT CONCAT_WS('|',Prioritet,(SELECT GROUP_CONCAT(Analiza) FROM EUputSadrzaj WHERE IIDEUputa=EUput.IID)) FROM EUput WHERE EksID='9900002'"))
-        Assert.Equal("2", Scalar("SELECT Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRows'"))
-        Assert.Equal("Ilić|Jovan|dr med.", Scalar("SELECT CONCAT_WS('|',Prezime,Ime,TitulaUzPrezimeIme) FROM Lekar WHERE EksID='9977'"))
-        Assert.Equal("Test interna", Scalar("SELECT Naziv FROM Odeljenje WHERE EksID='9912'"))
-        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM Dijagnoza WHERE Dijagnoza IN ('Z99.9','Z99.8')")))
-        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM Vid WHERE Vid='099'")))
+                     Scalar(Db, "SELECT CONCAT_WS('|',ELabBroj,Broj,DATE_FORMAT(Datum,'%d.%m.%Y'),Prezime,Ime,DATE_FORMAT(DatumRodjenja,'%d.%m.%Y'),Pol,BZK,LBO,Vid,NazivOdeljenja,EksIDOdeljenja,PrezimeImeLekara,Dijagnoza,EMetod) FROM EUput WHERE IID=@p0", iid))
+        Assert.Equal("9901,9903", Scalar(Db, "SELECT GROUP_CONCAT(Analiza ORDER BY Analiza) FROM EUputSadrzaj WHERE IIDEUputa=@p0", iid))
+        Assert.Equal("4|9904", Scalar(Db, "SELECT CONCAT_WS('|',Prioritet,(SELECT GROUP_CONCAT(Analiza) FROM EUputSadrzaj WHERE IIDEUputa=EUput.IID)) FROM EUput WHERE EksID='9900002'"))
+        Assert.Equal("2", Scalar(Db, "SELECT Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRows'"))
+        Assert.Equal("Ilić|Jovan|dr med.", Scalar(Db, "SELECT CONCAT_WS('|',Prezime,Ime,TitulaUzPrezimeIme) FROM Lekar WHERE EksID='9977'"))
+        Assert.Equal("Test interna", Scalar(Db, "SELECT Naziv FROM Odeljenje WHERE EksID='9912'"))
+        Assert.Equal(2, CInt(Scalar(Db, "SELECT COUNT(*) FROM Dijagnoza WHERE Dijagnoza IN ('Z99.9','Z99.8')")))
+        Assert.Equal(1, CInt(Scalar(Db, "SELECT COUNT(*) FROM Vid WHERE Vid='099'")))
         Dim copy = Directory.GetFiles(Path.Combine(Bin, "PreuzetiUputi"), iid & "_9900001_*.TXT")
         Assert.Single(copy)
         Assert.Contains("""Petrović""", File.ReadAllText(copy(0)))
@@ -47,7 +47,7 @@ Public Class MedicUPUJobTests
 
     <Fact>
     Public Sub TickMarksDeletedReferral()
-        Exec("INSERT INTO EUput(IID,EksID,Datum) VALUES(990004,'9900004',NOW())")
+        Exec(Db, "INSERT INTO EUput(IID,EksID,Datum) VALUES(990004,'9900004',NOW())")
         Dim deleted = Path.GetTempFileName()
         File.WriteAllText(deleted, "9900004" & vbLf)
         Try
@@ -55,26 +55,26 @@ Public Class MedicUPUJobTests
         Finally
             File.Delete(deleted)
         End Try
-        Assert.Equal("D|1", Scalar("SELECT CONCAT_WS('|',Brisan,VremeDelete IS NOT NULL) FROM EUput WHERE IID=990004"))
-        Assert.Equal("1", Scalar("SELECT Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRowsObrisanih'"))
+        Assert.Equal("D|1", Scalar(Db, "SELECT CONCAT_WS('|',Brisan,VremeDelete IS NOT NULL) FROM EUput WHERE IID=990004"))
+        Assert.Equal("1", Scalar(Db, "SELECT Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRowsObrisanih'"))
     End Sub
 
     <Fact>
     Public Sub FirstTickOfTheDayPurgesStaleReferrals()
-        Exec("INSERT INTO EUput(IID,EksID,Datum) VALUES(990003,'9900003','2020-01-01')",
-             "INSERT INTO EUputSadrzaj(IID,IIDEUputa,Analiza) VALUES(990003,990003,'9901')",
+        Exec(Db, "INSERT INTO EUput(IID,EksID,Datum) VALUES(990003,'9900003','2020-01-01');" &
+             "INSERT INTO EUputSadrzaj(IID,IIDEUputa,Analiza) VALUES(990003,990003,'9901');" &
              "INSERT INTO EUput(IID,EksID,Datum) VALUES(990005,'9900005',NOW())")
         Tick(EmptyFolder(), "", Password)
-        Assert.Equal("9900005", Scalar("SELECT GROUP_CONCAT(EksID) FROM EUput WHERE IID IN (990003,990005)"))
-        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM EUputSadrzaj WHERE IIDEUputa=990003")))
+        Assert.Equal("9900005", Scalar(Db, "SELECT GROUP_CONCAT(EksID) FROM EUput WHERE IID IN (990003,990005)"))
+        Assert.Equal(0, CInt(Scalar(Db, "SELECT COUNT(*) FROM EUputSadrzaj WHERE IIDEUputa=990003")))
     End Sub
 
     <Fact>
     Public Sub WrongPasswordLeavesTablesUnchanged()
         Const counts As String = "SELECT CONCAT_WS('|',(SELECT COUNT(*) FROM EUput),(SELECT COUNT(*) FROM EUputSadrzaj),(SELECT COUNT(*) FROM Lekar),(SELECT COUNT(*) FROM Odeljenje),(SELECT COUNT(*) FROM Dijagnoza),(SELECT COUNT(*) FROM Vid))"
-        Dim before = Scalar(counts)
+        Dim before = Scalar(Db, counts)
         Tick(Uputi, "", "not-" & Password)
-        Assert.Equal(before, Scalar(counts))
+        Assert.Equal(before, Scalar(Db, counts))
     End Sub
 
     Private Sub Tick(ByVal folder As String, ByVal deletedFile As String, ByVal serverPassword As String)
@@ -98,24 +98,5 @@ Public Class MedicUPUJobTests
 
     Private Function EmptyFolder() As String
         Return Directory.CreateDirectory(Path.Combine(Bin, "data", "none")).FullName
-    End Function
-
-    Private Shared Sub Exec(ByVal ParamArray sqls() As String)
-        Dim c As New ADODB.Connection
-        c.Open(ConnStr)
-        For Each s In sqls
-            c.Execute(s)
-        Next
-        c.Close()
-    End Sub
-
-    Private Shared Function Scalar(ByVal sql As String) As Object
-        Dim c As New ADODB.Connection, rs As New ADODB.Recordset
-        c.Open(ConnStr)
-        rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-        rs.Open(sql, c, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
-        Scalar = If(rs.EOF, Nothing, rs.Fields(0).Value)
-        rs.Close()
-        c.Close()
     End Function
 End Class

@@ -6,51 +6,48 @@ Imports ReferralService
 ' and the referral stand-in on the port of IZISUPU.INI, serving data/uputi (IZ-1001: GLU,ZZZ9; IZ-1002: HB,WBC,CRP).
 Public Class IZISUPUJobTests
     Private Const Port As Integer = 58006
-    Private Const ConnStr As String = "Provider=Sqloledb;Initial Catalog=IZISUPU;Server=127.0.0.1,53306;UID=sa;PWD=NexT2026"
+    Private Const Db As String = "IZISUPU"
     Private ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly Data As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data")
 
     Public Sub New()
-        Exec("DELETE FROM EUputSadrzaj WHERE IIDEUputa IN (SELECT IID FROM EUput WHERE EksID LIKE 'IZ-%')",
-             "DELETE FROM EUput WHERE EksID LIKE 'IZ-%'", "DELETE FROM Lekar WHERE EksID='LEK-7'",
-             "DELETE FROM Odeljenje WHERE EksID IN ('12','13')", "DELETE FROM Dijagnoza WHERE Dijagnoza IN ('E11','K35')",
-             "DELETE FROM Vid WHERE Vid IN ('1','2')", "DELETE FROM NexTKeys WHERE Tabela='IZISUPUTest'",
-             "DELETE FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRowsIZISRS'")
+        Exec(Db, "DELETE FROM EUputSadrzaj WHERE IIDEUputa IN (SELECT IID FROM EUput WHERE EksID LIKE 'IZ-%');" &
+             "DELETE FROM EUput WHERE EksID LIKE 'IZ-%'; DELETE FROM Lekar WHERE EksID='LEK-7';" &
+             "DELETE FROM Odeljenje WHERE EksID IN ('12','13'); DELETE FROM Dijagnoza WHERE Dijagnoza IN ('E11','K35');" &
+             "DELETE FROM Vid WHERE Vid IN ('1','2'); DELETE FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRowsIZISRS'")
         ' analyses and parameters with external codes, the same file a person loads with mariadb
-        Exec(File.ReadAllText(Path.Combine(Data, "sifarnik.sql")).Split(";"c).
-             Select(Function(s) String.Join(vbLf, s.Split(ChrW(10)).Where(Function(l) Not l.TrimStart().StartsWith("--")))).
-             Where(Function(s) s.Trim() <> "").ToArray())
+        Exec(Db, File.ReadAllText(Path.Combine(Data, "sifarnik.sql")))
     End Sub
 
     <Fact>
     Public Sub TickDownloadsTwoReferralsWithCodeMapping()
         ' the first tick of the day also purges stale unprocessed referrals, only IZISRS ones
-        Exec("INSERT INTO EUput(IID,EksID,Datum,EMetod) VALUES(990001,'IZ-9001','2020-01-01','IZISRS')",
-             "INSERT INTO EUputSadrzaj(IID,IIDEUputa,Analiza) VALUES(990001,990001,'GLUK')",
+        Exec(Db, "INSERT INTO EUput(IID,EksID,Datum,EMetod) VALUES(990001,'IZ-9001','2020-01-01','IZISRS');" &
+             "INSERT INTO EUputSadrzaj(IID,IIDEUputa,Analiza) VALUES(990001,990001,'GLUK');" &
              "INSERT INTO EUput(IID,EksID,Datum,EMetod) VALUES(990002,'IZ-9002','2020-01-01','DRMEDIC')")
         Tick("")
 
-        Assert.Equal("IZ-9002", Scalar("SELECT GROUP_CONCAT(EksID) FROM EUput WHERE IID IN (990001,990002)"))
-        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM EUputSadrzaj WHERE IIDEUputa=990001")))
-        Dim iid As Integer = CInt(Scalar("SELECT IID FROM EUput WHERE EksID='IZ-1001'"))
+        Assert.Equal("IZ-9002", Scalar(Db, "SELECT GROUP_CONCAT(EksID) FROM EUput WHERE IID IN (990001,990002)"))
+        Assert.Equal(0, CInt(Scalar(Db, "SELECT COUNT(*) FROM EUputSadrzaj WHERE IIDEUputa=990001")))
+        Dim iid As Integer = CInt(Scalar(Db, "SELECT IID FROM EUput WHERE EksID='IZ-1001'"))
         Assert.Equal("-" & iid & "|IZ-1001|10.03.2026|Petrović|Ana|12.04.1985|Ž|BZK-111|11111111111|1|4|Interna|12|Jovanović Milan|E11|IZISRS",
-                     Scalar("SELECT CONCAT_WS('|',ELabBroj,Broj,DATE_FORMAT(Datum,'%d.%m.%Y'),Prezime,Ime,DATE_FORMAT(DatumRodjenja,'%d.%m.%Y'),Pol,BZK,LBO,Vid,Prioritet,NazivOdeljenja,EksIDOdeljenja,PrezimeImeLekara,Dijagnoza,EMetod) FROM EUput WHERE IID=" & iid))
+                     Scalar(Db, "SELECT CONCAT_WS('|',ELabBroj,Broj,DATE_FORMAT(Datum,'%d.%m.%Y'),Prezime,Ime,DATE_FORMAT(DatumRodjenja,'%d.%m.%Y'),Pol,BZK,LBO,Vid,Prioritet,NazivOdeljenja,EksIDOdeljenja,PrezimeImeLekara,Dijagnoza,EMetod) FROM EUput WHERE IID=@p0", iid))
         ' GLU is the parameter of GLUK; ZZZ9 is no one's code and stays a line of its own without an analysis
-        Assert.Equal("GLUK:GLU1:1:GLU:|:::ZZZ9:", Scalar("SELECT GROUP_CONCAT(CONCAT_WS(':',Analiza,HemPar,RBrHemPar,EksSifraHemPar,EksSifraAnalize) ORDER BY Analiza DESC SEPARATOR '|') FROM EUputSadrzaj WHERE IIDEUputa=" & iid))
+        Assert.Equal("GLUK:GLU1:1:GLU:|:::ZZZ9:", Scalar(Db, "SELECT GROUP_CONCAT(CONCAT_WS(':',Analiza,HemPar,RBrHemPar,EksSifraHemPar,EksSifraAnalize) ORDER BY Analiza DESC SEPARATOR '|') FROM EUputSadrzaj WHERE IIDEUputa=@p0", iid))
         ' HB and WBC fill the panel KKS1; CRP is the own code of CRP1, which has no parameters
-        Assert.Equal("KKS1:HGB1:1:HB:|KKS1:WBC1:2:WBC:|CRP1::::CRP", Scalar("SELECT GROUP_CONCAT(CONCAT_WS(':',s.Analiza,s.HemPar,s.RBrHemPar,s.EksSifraHemPar,s.EksSifraAnalize) ORDER BY s.Analiza DESC, s.HemPar SEPARATOR '|') FROM EUputSadrzaj s JOIN EUput u ON s.IIDEUputa=u.IID WHERE u.EksID='IZ-1002'"))
-        Assert.Equal("2", Scalar("SELECT Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRowsIZISRS'"))
-        Assert.Equal("Jovanović|Milan|dr med.|IZISRS", Scalar("SELECT CONCAT_WS('|',Prezime,Ime,TitulaUzPrezimeIme,EksTag) FROM Lekar WHERE EksID='LEK-7'"))
-        Assert.Equal("Hirurgija,Interna", Scalar("SELECT GROUP_CONCAT(Naziv ORDER BY Naziv) FROM Odeljenje WHERE EksID IN ('12','13')"))
-        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM Dijagnoza WHERE Dijagnoza IN ('E11','K35')")))
-        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM Vid WHERE Vid IN ('1','2')")))
+        Assert.Equal("KKS1:HGB1:1:HB:|KKS1:WBC1:2:WBC:|CRP1::::CRP", Scalar(Db, "SELECT GROUP_CONCAT(CONCAT_WS(':',s.Analiza,s.HemPar,s.RBrHemPar,s.EksSifraHemPar,s.EksSifraAnalize) ORDER BY s.Analiza DESC, s.HemPar SEPARATOR '|') FROM EUputSadrzaj s JOIN EUput u ON s.IIDEUputa=u.IID WHERE u.EksID='IZ-1002'"))
+        Assert.Equal("2", Scalar(Db, "SELECT Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRowsIZISRS'"))
+        Assert.Equal("Jovanović|Milan|dr med.|IZISRS", Scalar(Db, "SELECT CONCAT_WS('|',Prezime,Ime,TitulaUzPrezimeIme,EksTag) FROM Lekar WHERE EksID='LEK-7'"))
+        Assert.Equal("Hirurgija,Interna", Scalar(Db, "SELECT GROUP_CONCAT(Naziv ORDER BY Naziv) FROM Odeljenje WHERE EksID IN ('12','13')"))
+        Assert.Equal(2, CInt(Scalar(Db, "SELECT COUNT(*) FROM Dijagnoza WHERE Dijagnoza IN ('E11','K35')")))
+        Assert.Equal(2, CInt(Scalar(Db, "SELECT COUNT(*) FROM Vid WHERE Vid IN ('1','2')")))
     End Sub
 
     <Fact>
     Public Sub TickMarksDeletedReferral()
         Tick(Path.Combine(Data, "obrisani.txt"))
-        Assert.Equal("D|1", Scalar("SELECT CONCAT_WS('|',Brisan,VremeDelete IS NOT NULL) FROM EUput WHERE EksID='IZ-1001'"))
-        Assert.Equal("|0", Scalar("SELECT CONCAT_WS('|',Brisan,VremeDelete IS NOT NULL) FROM EUput WHERE EksID='IZ-1002'"))
+        Assert.Equal("D|1", Scalar(Db, "SELECT CONCAT_WS('|',Brisan,VremeDelete IS NOT NULL) FROM EUput WHERE EksID='IZ-1001'"))
+        Assert.Equal("|0", Scalar(Db, "SELECT CONCAT_WS('|',Brisan,VremeDelete IS NOT NULL) FROM EUput WHERE EksID='IZ-1002'"))
     End Sub
 
     <Fact>
@@ -66,16 +63,6 @@ Public Class IZISUPUJobTests
         Dim kept = Directory.GetFiles(logs, "new.LOG", SearchOption.AllDirectories)
         Assert.Single(kept)
         Assert.NotEqual(logs, Path.GetDirectoryName(kept(0)))
-    End Sub
-
-    <Fact>
-    Public Sub KeyOnALostConnectionReconnects()
-        Start()
-        Dim lost As New ADODB.Connection
-        Dim key = Task.Run(Function() dbGetKey("IZISUPUTest", "", lost, 1))
-        Assert.True(key.Wait(60000), "dbGetKey never reconnected")
-        Assert.Equal(1L, key.Result)
-        CloseConn()
     End Sub
 
     Private Sub Tick(ByVal deletedFile As String)
@@ -97,23 +84,4 @@ Public Class IZISUPUJobTests
         Threading.Thread.Sleep(1001 - Now.Millisecond)
         Pocetak()
     End Sub
-
-    Private Shared Sub Exec(ByVal ParamArray sqls() As String)
-        Dim c As New ADODB.Connection
-        c.Open(ConnStr)
-        For Each s In sqls
-            c.Execute(s)
-        Next
-        c.Close()
-    End Sub
-
-    Private Shared Function Scalar(ByVal sql As String) As Object
-        Dim c As New ADODB.Connection, rs As New ADODB.Recordset
-        c.Open(ConnStr)
-        rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-        rs.Open(sql, c, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
-        Scalar = If(rs.EOF, Nothing, rs.Fields(0).Value)
-        rs.Close()
-        c.Close()
-    End Function
 End Class

@@ -7,33 +7,32 @@ Public Class TelreNixTests
 
     Private ReadOnly Primljeno As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Primljeno")
 
-    ' A referral visit (U7101) with one analysis and one finished parameter; its e-referral has Ime.
-    Private Sub Pripremi(euputIme As String)
+    ' A referral visit (U7101) with one analysis and one finished parameter; its e-referral has Ime;
+    ' both have the birth date datumRodjenja (DBNull.Value: none).
+    Private Sub Pripremi(euputIme As String, Optional datumRodjenja As Object = "1980-05-01")
         ' Pocetak archives the logs under the second it starts in; a fresh folder keeps two starts
         ' within one second apart.
         For Each d In {Primljeno, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LOGREZ"), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LOGREZMSG")}
             If Directory.Exists(d) Then Directory.Delete(d, True)
         Next
         Pocetak()
-        Assert.True(OpenConn())
-        For Each s In {"DELETE FROM Poseta WHERE IID BETWEEN 7100 AND 7199", "DELETE FROM ProtokolPrijema WHERE IID BETWEEN 7100 AND 7199",
-                "DELETE FROM PosetaAnaliza WHERE IID BETWEEN 7100 AND 7199", "DELETE FROM PosetaAnalizaHemPar WHERE IID BETWEEN 7100 AND 7199",
-                "DELETE FROM EUput WHERE IID BETWEEN 7100 AND 7199", "DELETE FROM Lekar WHERE Lekar='L71'", "DELETE FROM Odeljenje WHERE Odeljenje='O71'",
-                "DELETE FROM Korisnik WHERE Korisnik='DR71'", "DELETE FROM Analiza WHERE Analiza='A71'", "DELETE FROM HemPar WHERE HemPar='H71'",
-                "INSERT INTO ProtokolPrijema (IID, Datum) VALUES (7101, NOW())",
-                "INSERT INTO Lekar (Lekar, PrezimeIme, JMBG) VALUES ('L71', 'Jovanovic Ana', '0101975715001')",
-                "INSERT INTO Odeljenje (Odeljenje, Naziv) VALUES ('O71', 'Interno')",
-                "INSERT INTO Korisnik (Korisnik, JMBG) VALUES ('DR71', '0202980715002')",
-                "INSERT INTO Analiza (Analiza, Naziv, ZURZZOSifra) VALUES ('A71', 'Glukoza', 'Z71')",
-                "INSERT INTO HemPar (HemPar, Naziv, NumFormat, PrirodaVrednosti) VALUES ('H71', 'Glukoza', '0.00', 'N')",
+        Exec("TelreNix", "DELETE FROM Poseta WHERE IID BETWEEN 7100 AND 7199; DELETE FROM ProtokolPrijema WHERE IID BETWEEN 7100 AND 7199;" &
+                "DELETE FROM PosetaAnaliza WHERE IID BETWEEN 7100 AND 7199; DELETE FROM PosetaAnalizaHemPar WHERE IID BETWEEN 7100 AND 7199;" &
+                "DELETE FROM EUput WHERE IID BETWEEN 7100 AND 7199; DELETE FROM Lekar WHERE Lekar='L71'; DELETE FROM Odeljenje WHERE Odeljenje='O71';" &
+                "DELETE FROM Korisnik WHERE Korisnik='DR71'; DELETE FROM Analiza WHERE Analiza='A71'; DELETE FROM HemPar WHERE HemPar='H71';" &
+                "INSERT INTO ProtokolPrijema (IID, Datum) VALUES (7101, NOW());" &
+                "INSERT INTO Lekar (Lekar, PrezimeIme, JMBG) VALUES ('L71', 'Jovanovic Ana', '0101975715001');" &
+                "INSERT INTO Odeljenje (Odeljenje, Naziv) VALUES ('O71', 'Interno');" &
+                "INSERT INTO Korisnik (Korisnik, JMBG) VALUES ('DR71', '0202980715002');" &
+                "INSERT INTO Analiza (Analiza, Naziv, ZURZZOSifra) VALUES ('A71', 'Glukoza', 'Z71');" &
+                "INSERT INTO HemPar (HemPar, Naziv, NumFormat, PrirodaVrednosti) VALUES ('H71', 'Glukoza', '0.00', 'N');" &
                 "INSERT INTO Poseta (IID, IIDProtokola, BrojUputa, LekarUputa, OdeljenjeUputa, Prezime, Ime, ImeRoditelja, DatumRodjenja, Pol, JMBG) " &
-                "VALUES (7101, 7101, 'U7101', 'L71', 'O71', 'Petrovic', 'Marko', 'Jovan', '1980-05-01', 'M', '0105980710018')",
-                "INSERT INTO PosetaAnaliza (IID, IIDPosete, Analiza, Kolicina, VremeAddNew) VALUES (7101, 7101, 'A71', 1, NOW() - INTERVAL 1 DAY)",
+                "VALUES (7101, 7101, 'U7101', 'L71', 'O71', 'Petrovic', 'Marko', 'Jovan', @p1, 'M', '0105980710018');" &
+                "INSERT INTO PosetaAnaliza (IID, IIDPosete, Analiza, Kolicina, VremeAddNew) VALUES (7101, 7101, 'A71', 1, NOW() - INTERVAL 1 DAY);" &
                 "INSERT INTO PosetaAnalizaHemPar (IID, IIDPoseteAnalize, HemPar, Izmeren, Kontrolisan, Kontrolisao, VremeKontrole, VrednostN, JM, DonjaVrednostN, GornjaVrednostN) " &
-                "VALUES (7101, 7101, 'H71', '4', '4', 'DR71', NOW() - INTERVAL 1 HOUR, 5.4, 'mmol/L', 3.9, 6.1)",
-                "INSERT INTO EUput (IID, Broj, Prezime, Ime, ImeRoditelja, DatumRodjenja, Pol, JMBG) VALUES (7101, 'U7101', 'Petrovic', '" & euputIme & "', 'Jovan', '1980-05-01', 'M', '0105980710018')"}
-            conn.Execute(s)
-        Next
+                "VALUES (7101, 7101, 'H71', '4', '4', 'DR71', NOW() - INTERVAL 1 HOUR, 5.4, 'mmol/L', 3.9, 6.1);" &
+                "INSERT INTO EUput (IID, Broj, Prezime, Ime, ImeRoditelja, DatumRodjenja, Pol, JMBG) VALUES (7101, 'U7101', 'Petrovic', @p0, 'Jovan', @p1, 'M', '0105980710018')",
+             euputIme, datumRodjenja)
     End Sub
 
     ' One tick with the peer stand-in answering in the given mode ("" = nobody listening).
@@ -49,13 +48,6 @@ Public Class TelreNixTests
             If peer IsNot Nothing Then peer.Stop()
         End Try
     End Sub
-
-    Private Function Vrednost(sql As String) As String
-        Dim rs As New ADODB.Recordset
-        rs.Open(sql, conn)
-        Vrednost = "" & rs.Fields(0).Value
-        rs.Close()
-    End Function
 
     Private Function Poruke() As String()
         Return If(Directory.Exists(Primljeno), Directory.GetFiles(Primljeno), New String() {})
@@ -80,8 +72,8 @@ Public Class TelreNixTests
         Assert.EndsWith("||0202980715002||", seg(5))
         Assert.StartsWith("OBX|2|NM|LUSLUGA||1||||||F|||", seg(6))
         Assert.Equal(7, seg.Length)
-        Assert.Equal("E", Vrednost("SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
-        Assert.Equal("E", Vrednost("SELECT Tag FROM PosetaAnalizaHemPar WHERE IID=7101"))
+        Assert.Equal("E", Scalar("TelreNix", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
+        Assert.Equal("E", Scalar("TelreNix", "SELECT Tag FROM PosetaAnalizaHemPar WHERE IID=7101"))
     End Sub
 
     <Fact>
@@ -90,20 +82,20 @@ Public Class TelreNixTests
         Tick("refuse")
 
         Assert.Single(Poruke())
-        Assert.Equal("R", Vrednost("SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
-        Assert.Equal("R", Vrednost("SELECT Tag FROM PosetaAnalizaHemPar WHERE IID=7101"))
+        Assert.Equal("R", Scalar("TelreNix", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
+        Assert.Equal("R", Scalar("TelreNix", "SELECT Tag FROM PosetaAnalizaHemPar WHERE IID=7101"))
     End Sub
 
     <Fact>
     Public Sub VisitWhoseDataDifferFromItsEReferralIsHeldBack()
-        Pripremi("Nikola")
+        Pripremi("Nikola", DBNull.Value)   ' no birth date on either row: the check still runs
         Tick("accept")
 
         Assert.Empty(Poruke())
-        Assert.Equal("N", Vrednost("SELECT EE FROM Poseta WHERE IID=7101"))
-        Assert.Equal("Razlike Poseta-Uput: Ime Marko-Nikola", Vrednost("SELECT EP FROM Poseta WHERE IID=7101"))
-        Assert.Equal("Razlike Poseta-Uput: Ime Marko-Nikola", Vrednost("SELECT EksportProblem FROM EUput WHERE IID=7101"))
-        Assert.Equal("", Vrednost("SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
+        Assert.Equal("N", Scalar("TelreNix", "SELECT EE FROM Poseta WHERE IID=7101"))
+        Assert.Equal("Razlike Poseta-Uput: Ime Marko-Nikola", Scalar("TelreNix", "SELECT EP FROM Poseta WHERE IID=7101"))
+        Assert.Equal("Razlike Poseta-Uput: Ime Marko-Nikola", Scalar("TelreNix", "SELECT EksportProblem FROM EUput WHERE IID=7101"))
+        Assert.Equal("", Scalar("TelreNix", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
     End Sub
 
     <Fact>
@@ -111,7 +103,7 @@ Public Class TelreNixTests
         Pripremi("Marko")
         Tick("")
 
-        Assert.Equal("R", Vrednost("SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
-        Assert.Equal("R", Vrednost("SELECT Tag FROM PosetaAnalizaHemPar WHERE IID=7101"))
+        Assert.Equal("R", Scalar("TelreNix", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
+        Assert.Equal("R", Scalar("TelreNix", "SELECT Tag FROM PosetaAnalizaHemPar WHERE IID=7101"))
     End Sub
 End Class

@@ -7,8 +7,9 @@ Public Class MedicRezTests
     Private ReadOnly Rezultati As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Rezultati")
 
     Private Shared bPocetak As Boolean
+    Private Const Db As String = "MedicRez"
 
-    Private Sub Pripremi(ParamArray seed() As String)
+    Private Sub Pripremi()
         If Directory.Exists(Rezultati) Then Directory.Delete(Rezultati, True)
         Directory.CreateDirectory(Rezultati)
         ' Pocetak once per run, as the service does at its start.
@@ -21,35 +22,29 @@ Public Class MedicRezTests
             bPocetak = True
         End If
         Assert.True(OpenConn())
-        For Each t In {"Poseta", "ProtokolPrijema", "PosetaAnaliza", "EUput"}
-            conn.Execute("DELETE FROM " & t & " WHERE IID BETWEEN 9100 AND 9399")
-        Next
-        conn.Execute("DELETE FROM PosetaUput WHERE IIDPosete BETWEEN 9100 AND 9399")
-        conn.Execute("DELETE FROM PosetaAnalizaHemPar WHERE IIDPoseteAnalize BETWEEN 9100 AND 9399")
-        conn.Execute("DELETE FROM HemPar WHERE HemPar IN ('H91','H31','H32')")
-        conn.Execute("DELETE FROM Analiza WHERE Analiza='T91'")
-        conn.Execute("DELETE FROM Korisnik WHERE Korisnik='DR91'")
-        conn.Execute("DELETE FROM GeneralSekcijaParametara WHERE Parametar='RefVrednostiStilStampe'")
-        conn.Execute("INSERT INTO Analiza (Analiza, Naziv) VALUES ('T91', 'Biohemija')")
-        conn.Execute("INSERT INTO Korisnik (Korisnik, Potpis) VALUES ('DR91', 'Dr Test')")
-        For Each s In seed
-            conn.Execute(s)
-        Next
+        Exec(Db, "DELETE FROM Poseta WHERE IID BETWEEN 9100 AND 9399; DELETE FROM ProtokolPrijema WHERE IID BETWEEN 9100 AND 9399;" &
+            "DELETE FROM PosetaAnaliza WHERE IID BETWEEN 9100 AND 9399; DELETE FROM EUput WHERE IID BETWEEN 9100 AND 9399;" &
+            "DELETE FROM PosetaUput WHERE IIDPosete BETWEEN 9100 AND 9399; DELETE FROM PosetaAnalizaHemPar WHERE IIDPoseteAnalize BETWEEN 9100 AND 9399;" &
+            "DELETE FROM HemPar WHERE HemPar IN ('H91','H31','H32'); DELETE FROM Analiza WHERE Analiza='T91'; DELETE FROM Korisnik WHERE Korisnik='DR91';" &
+            "DELETE FROM GeneralSekcijaParametara WHERE Parametar='RefVrednostiStilStampe';" &
+            "INSERT INTO Analiza (Analiza, Naziv) VALUES ('T91', 'Biohemija'); INSERT INTO Korisnik (Korisnik, Potpis) VALUES ('DR91', 'Dr Test')")
     End Sub
 
-    ' A visit with its DRMEDIC referral and one verified analysis.
-    Private Function Poseta(iid As Integer) As String()
-        Return {"INSERT INTO ProtokolPrijema (IID, Datum) VALUES (" & iid & ", NOW())",
-            "INSERT INTO Poseta (IID, IIDProtokola, BrojUputa, BrojUzorka, BHMKontrolisane) VALUES (" & iid & ", " & iid & ", 'R" & iid & "', 'S" & iid & "', '4')",
-            "INSERT INTO PosetaUput (IIDPosete, RBr, BrojUputa, EksID, EksTag, DatumUputa) VALUES (" & iid & ", '01', 'R" & iid & "', 'E" & iid & "', 'DRMEDIC', CURDATE())",
-            "INSERT INTO PosetaAnaliza (IID, IIDPosete, RBr, Analiza, Kontrolisana, VremeAddNew) VALUES (" & iid & ", " & iid & ", '01', 'T91', '4', NOW() - INTERVAL 1 DAY)"}
-    End Function
+    ' A visit with its DRMEDIC referral (number 70<iid>) and one verified analysis.
+    Private Sub Poseta(iid As Integer)
+        Exec(Db, "INSERT INTO ProtokolPrijema (IID, Datum) VALUES (@p0, NOW());" &
+            "INSERT INTO Poseta (IID, IIDProtokola, BrojUputa, BrojUzorka, BHMKontrolisane) VALUES (@p0, @p0, @p1, @p2, '4');" &
+            "INSERT INTO PosetaUput (IIDPosete, RBr, BrojUputa, EksID, EksTag, DatumUputa) VALUES (@p0, '01', @p1, @p3, 'DRMEDIC', CURDATE());" &
+            "INSERT INTO PosetaAnaliza (IID, IIDPosete, RBr, Analiza, Kontrolisana, VremeAddNew) VALUES (@p0, @p0, '01', 'T91', '4', NOW() - INTERVAL 1 DAY)",
+            iid, "70" & iid, "S" & iid, "E" & iid)
+    End Sub
 
-    Private Function Parametar(iid As Integer, iidPA As Integer, hemPar As String, kontrolisan As String) As String()
-        Return {"INSERT INTO HemPar (HemPar, Naziv, NumFormat, PrirodaVrednosti, SNexT) VALUES ('" & hemPar & "', 'Glukoza', '0.00', 'N', '<::EksHemParCode:=:C" & hemPar & "::>')",
+    Private Sub Parametar(iid As Integer, iidPA As Integer, hemPar As String, kontrolisan As String)
+        Exec(Db, "INSERT INTO HemPar (HemPar, Naziv, NumFormat, PrirodaVrednosti, SNexT) VALUES (@p2, 'Glukoza', '0.00', 'N', @p4);" &
             "INSERT INTO PosetaAnalizaHemPar (IID, IIDPoseteAnalize, HemPar, Izmeren, Kontrolisan, Kontrolisao, VremeKontrole, VrednostN, JM, DonjaVrednostN, GornjaVrednostN) " &
-            "VALUES (" & iid & ", " & iidPA & ", '" & hemPar & "', '4', '" & kontrolisan & "', 'DR91', NOW() - INTERVAL 1 HOUR, 5.4, 'mmol/L', 3.9, 6.1)"}
-    End Function
+            "VALUES (@p0, @p1, @p2, '4', @p3, 'DR91', NOW() - INTERVAL 1 HOUR, 5.4, 'mmol/L', 3.9, 6.1)",
+            iid, iidPA, hemPar, kontrolisan, "<::EksHemParCode:=:C" & hemPar & "::>")
+    End Sub
 
     Private Sub Tick()
         ObradamvTimera(Nothing, Nothing, New System.Timers.Timer)
@@ -57,15 +52,17 @@ Public Class MedicRezTests
 
     <Fact>
     Public Sub VerifiedResultsGiveOneXmlFileAndAreFlagged()
-        Pripremi(Poseta(9101).Concat(Parametar(9101, 9101, "H91", "4")).Concat(
-            {"INSERT INTO GeneralSekcijaParametara (Parametar, Vrednost) VALUES ('RefVrednostiStilStampe', '2')"}).ToArray())
+        Pripremi()
+        Poseta(9101)
+        Parametar(9101, 9101, "H91", "4")
+        Exec(Db, "INSERT INTO GeneralSekcijaParametara (Parametar, Vrednost) VALUES ('RefVrednostiStilStampe', '2')")
         Tick()
 
         Dim files = Directory.GetFiles(Rezultati)
         Assert.Single(files)
-        Assert.StartsWith("E9101_R9101_9101_01_BrojUzorka_S9101_", Path.GetFileName(files(0)))
+        Assert.StartsWith("E9101_709101_9101_01_BrojUzorka_S9101_", Path.GetFileName(files(0)))
         Dim x = XDocument.Load(files(0)).Root
-        Assert.Equal("R9101", x.Element("orderId").Value)
+        Assert.Equal("709101", x.Element("orderId").Value)
         Assert.Equal("Dr Test", x.Element("validatedBy").Value)
         Dim r = x.Element("results").Elements("result").Single()
         Assert.Equal("CH91", r.Element("laboratory_tests_code").Value)
@@ -82,9 +79,10 @@ Public Class MedicRezTests
 
     <Fact>
     Public Sub ReferralWithoutDateGetsOneFromTheReferralBefore()
-        Pripremi("INSERT INTO EUput (IID, Broj, Datum) VALUES (9201, 'R9201', '2026-01-10')",
-            "INSERT INTO EUput (IID, Broj) VALUES (9202, 'R9202')",
-            "INSERT INTO Poseta (IID, BrojUputa) VALUES (9202, 'R9202')",
+        Pripremi()
+        Exec(Db, "INSERT INTO EUput (IID, Broj, Datum) VALUES (9201, 'R9201', '2026-01-10');" &
+            "INSERT INTO EUput (IID, Broj) VALUES (9202, 'R9202');" &
+            "INSERT INTO Poseta (IID, BrojUputa) VALUES (9202, 'R9202');" &
             "INSERT INTO PosetaUput (IIDPosete, RBr, BrojUputa) VALUES (9202, '01', 'R9202')")
         Tick()
 
@@ -96,7 +94,10 @@ Public Class MedicRezTests
 
     <Fact>
     Public Sub UnverifiedResultIsNotExported()
-        Pripremi(Poseta(9301).Concat(Parametar(9301, 9301, "H31", "4")).Concat(Parametar(9302, 9301, "H32", "")).ToArray())
+        Pripremi()
+        Poseta(9301)
+        Parametar(9301, 9301, "H31", "4")
+        Parametar(9302, 9301, "H32", "")
         Tick()
 
         Dim files = Directory.GetFiles(Rezultati)
