@@ -421,7 +421,7 @@ Public Class KZO
 
                         If Val(basic.Value) = 0 Then basic.Value = 0
                     Case ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adFileTime, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTime, ADODB.DataTypeEnum.adDBTimeStamp
-                        If basic.Value = "00:00:00" Or String.IsNullOrEmpty(basic.Value) Then basic.Value = VariantType.Null
+                        If basic.Value = "00:00:00" Or String.IsNullOrEmpty(basic.Value) Then basic.Value = DBNull.Value
                 End Select
             End If
             basic = Nothing

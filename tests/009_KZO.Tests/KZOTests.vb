@@ -30,6 +30,7 @@ Public Class KZOTests
         Assert.Equal("NJegoševa", rs.Fields("Ulica").Value)
         Assert.Equal("11000", rs.Fields("PTTBroj").Value)
         Assert.Equal(New Date(2027, 12, 31), rs.Fields("OverenaDo").Value)
+        Assert.IsType(Of DBNull)(rs.Fields("DatumOdjave").Value)
         Assert.Equal("D", rs.Fields("Nosilac").Value)
         Assert.Equal("217", rs.Fields("OsnovKPCode").Value)
         Assert.Equal("1312", rs.Fields("OsnovKP").Value)
