@@ -643,7 +643,7 @@ Izlaz:
                 sSQL = "INSERT INTO EUPUT(IID,ELabBroj,EksID,Broj,Datum,Sadrzaj,Status,VremeAddNew,VremeLISImporta,KorisnikLISImporta,ComputerLISImporta,JMBG," &
                 "BebaBroj,EksIDPacijenta,EksIDPosete,BZK,LBO,Prezime,Ime,ImeRoditelja,DatumRodjenja,Pol,EMail,Telefon,Mesto,Adresa,NosilacOsiguranja,Vid," &
                 "OsnovKP,FilijalaID,IspostavaID,VrstaLecenja,Drzava,NazivDrzave,PrezimeImeLekara,JMBGLekara,LBOLekara,EksIDLekara,Partner,EksIDOdeljenja,NazivOdeljenja," &
-                "Napomena,Dijagnoza,OpisDijagnoze,Prioritet,EMetod,Brisan,VremeDelete,SNexT) "
+                "Napomena,Dijagnoza,OpisDijagnoze,Prioritet,EMetod,Brisan,VremeDelete,SNexT,NacinSlanjaRez) "
 
                 sSQL = sSQL & " VALUES("
 
@@ -656,7 +656,7 @@ Izlaz:
                     zrSqlDate(.Fields("DatumRodjenja").Value, SQLServer) & ",'" & zrSqlStr(.Fields("Pol").Value) & "',"
 
                     sSQL = sSQL & ("'" & zrSqlStr(.Fields("EMail").Value) & "','" & zrSqlStr(.Fields("Telefon").Value) & "','" & zrSqlStr(.Fields("Mesto").Value) & "','" & zrSqlStr(.Fields("Adresa").Value) & "','" & zrSqlStr(.Fields("NosilacOsiguranja").Value) & "',")
-                    sSQL = sSQL & ("'" & zrSqlStr(.Fields("Vid").Value) & "','" & zrSqlStr(.Fields("OsnovKP").Value) & "','" & zrSqlStr(.Fields("FilijalaID").Value) & "','" & zrSqlStr(.Fields("IspostavaID").Value) & "','" & zrSqlStr(.Fields("VrstaLecenja").Value) & "'," & "'" & zrSqlStr(.Fields("Drzava").Value) & "','" & zrSqlStr(.Fields("NazivDrzave").Value) & "','" & zrSqlStr(.Fields("PrezimeImeLekara").Value) & "','" & zrSqlStr(.Fields("JMBGLekara").Value) & "','" & zrSqlStr(.Fields("LBOLekara").Value) & "','" & zrSqlStr(.Fields("EksIDLekara").Value) & "','" & zrSqlStr(.Fields("Partner").Value) & "','" & zrSqlStr(.Fields("EksIDOdeljenja").Value) & "','" & zrSqlStr(.Fields("NazivOdeljenja").Value) & "'," & "'" & zrSqlStr(.Fields("Napomena").Value) & "','" & zrSqlStr(.Fields("Dijagnoza").Value) & "','" & zrSqlStr(.Fields("OpisDijagnoze").Value) & "','" & zrSqlStr(.Fields("Prioritet").Value) & "','" & "DRMEDIC" & "','" & zrSqlStr(.Fields("Brisan").Value) & "'," & "NULL,'" & zrSqlStr(.Fields("SNexT").Value) & "'")
+                    sSQL = sSQL & ("'" & zrSqlStr(.Fields("Vid").Value) & "','" & zrSqlStr(.Fields("OsnovKP").Value) & "','" & zrSqlStr(.Fields("FilijalaID").Value) & "','" & zrSqlStr(.Fields("IspostavaID").Value) & "','" & zrSqlStr(.Fields("VrstaLecenja").Value) & "'," & "'" & zrSqlStr(.Fields("Drzava").Value) & "','" & zrSqlStr(.Fields("NazivDrzave").Value) & "','" & zrSqlStr(.Fields("PrezimeImeLekara").Value) & "','" & zrSqlStr(.Fields("JMBGLekara").Value) & "','" & zrSqlStr(.Fields("LBOLekara").Value) & "','" & zrSqlStr(.Fields("EksIDLekara").Value) & "','" & zrSqlStr(.Fields("Partner").Value) & "','" & zrSqlStr(.Fields("EksIDOdeljenja").Value) & "','" & zrSqlStr(.Fields("NazivOdeljenja").Value) & "'," & "'" & zrSqlStr(.Fields("Napomena").Value) & "','" & zrSqlStr(.Fields("Dijagnoza").Value) & "','" & zrSqlStr(.Fields("OpisDijagnoze").Value) & "','" & zrSqlStr(.Fields("Prioritet").Value) & "','" & "DRMEDIC" & "','" & zrSqlStr(.Fields("Brisan").Value) & "'," & "NULL,'" & zrSqlStr(.Fields("SNexT").Value) & "','" & zrSqlStr(.Fields("NacinSlanjaRez").Value) & "'")
                 End With
                 sSQL = sSQL & ")"
 
@@ -2350,13 +2350,20 @@ ProveriExit:
         On Error Resume Next
         sTotalRows = Val(CStr(JObject.Parse(wc.DownloadString(g_WebAddressObrisanihUputa)).SelectToken("total_rows")))
         If Err.Number Then WF(g_LogFile, "Obrisani uputi: " & Err.Description)
-        On Error GoTo 0
         WF(g_LogFile, CStr(Now()) & " TotalRowsObrisanih=" & sTotalRows)
         If Val(sTotalRows) <= g_lTotalRowsObrisanih Then Return 0
 
+        Err.Clear()
         sPom = wc.DownloadString(Replace(g_WebAddressObrisanihUputa, "&limit=0", "&limit=" & (Val(sTotalRows) - g_lTotalRowsObrisanih)))
-        StringToFile(g_LogFolderObrisaniUputi & "\" & Format(Now(), "yyyyMMddHHmmssffff") & ".TXT", sPom, False)
-        jRows = JObject.Parse(sPom)("rows")
+        If Err.Number = 0 Then
+            StringToFile(g_LogFolderObrisaniUputi & "\" & Format(Now(), "yyyyMMddHHmmssffff") & ".TXT", sPom, False)
+            jRows = JObject.Parse(sPom)("rows")
+        End If
+        If Err.Number Then
+            WF(g_LogFile, "Obrisani uputi: " & Err.Description)
+            Return 0
+        End If
+        On Error GoTo 0
         NoviObrisaniUputi = UpisiObrisanUput(jRows)
 
         Do While Not OpenConn()

@@ -34,7 +34,8 @@ Public Class MedicUPUJobTests
         Assert.Equal("-" & iid & "|9900001|01.12.2026|Petrović|Ana|01.01.1990|Ž|12345678901|11111111111|099|Test interna|9912|Ilić Jovan|Z99.9|DRMEDIC",
                      Scalar(Db, "SELECT CONCAT_WS('|',ELabBroj,Broj,DATE_FORMAT(Datum,'%d.%m.%Y'),Prezime,Ime,DATE_FORMAT(DatumRodjenja,'%d.%m.%Y'),Pol,BZK,LBO,Vid,NazivOdeljenja,EksIDOdeljenja,PrezimeImeLekara,Dijagnoza,EMetod) FROM EUput WHERE IID=@p0", iid))
         Assert.Equal("9901,9903", Scalar(Db, "SELECT GROUP_CONCAT(Analiza ORDER BY Analiza) FROM EUputSadrzaj WHERE IIDEUputa=@p0", iid))
-        Assert.Equal("4|9904", Scalar(Db, "SELECT CONCAT_WS('|',Prioritet,(SELECT GROUP_CONCAT(Analiza) FROM EUputSadrzaj WHERE IIDEUputa=EUput.IID)) FROM EUput WHERE EksID='9900002'"))
+        ' 9900002 is a child's referral, which gets NacinSlanjaRez 'P'
+        Assert.Equal("4|P|9904", Scalar(Db, "SELECT CONCAT_WS('|',Prioritet,NacinSlanjaRez,(SELECT GROUP_CONCAT(Analiza) FROM EUputSadrzaj WHERE IIDEUputa=EUput.IID)) FROM EUput WHERE EksID='9900002'"))
         Assert.Equal("2", Scalar(Db, "SELECT Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRows'"))
         Assert.Equal("Ilić|Jovan|dr med.", Scalar(Db, "SELECT CONCAT_WS('|',Prezime,Ime,TitulaUzPrezimeIme) FROM Lekar WHERE EksID='9977'"))
         Assert.Equal("Test interna", Scalar(Db, "SELECT Naziv FROM Odeljenje WHERE EksID='9912'"))
@@ -70,24 +71,28 @@ Public Class MedicUPUJobTests
     End Sub
 
     <Fact>
-    Public Sub WrongPasswordLeavesTablesUnchanged()
+    Public Sub WrongPasswordIsLoggedAndLeavesTablesUnchanged()
         Const counts As String = "SELECT CONCAT_WS('|',(SELECT COUNT(*) FROM EUput),(SELECT COUNT(*) FROM EUputSadrzaj),(SELECT COUNT(*) FROM Lekar),(SELECT COUNT(*) FROM Odeljenje),(SELECT COUNT(*) FROM Dijagnoza),(SELECT COUNT(*) FROM Vid))"
         Dim before = Scalar(Db, counts)
-        Tick(Uputi, "", "not-" & Password)
+        Tick(Uputi, "", "not-" & Password, Format(Now(), "dd.MM.yyyy"))
         Assert.Equal(before, Scalar(Db, counts))
+        Dim log = String.Concat(Directory.GetFiles(Path.Combine(Bin, "LOGUPU")).Select(Function(f) File.ReadAllText(f)))
+        Assert.Contains("Posle request.GetResponse", log)
+        Assert.Contains("(401)", log)
     End Sub
 
-    Private Sub Tick(ByVal folder As String, ByVal deletedFile As String, ByVal serverPassword As String)
+    Private Sub Tick(ByVal folder As String, ByVal deletedFile As String, ByVal serverPassword As String, Optional ByVal datumZaBrisanje As String = "")
         Dim srv As New ReferralServer(Port, folder, deletedFile, User, serverPassword)
         srv.Start()
         Try
-            ' As in a freshly started service: no earlier logs, no tick running, the first tick runs the daily purge.
+            ' As in a freshly started service: no earlier logs, no tick running, the first tick runs the daily purge
+            ' (unless datumZaBrisanje is today).
             For Each d In {"LOGUPU", "LOGPreuzetiUputi", "LOGObrisaniUputi"}
                 If Directory.Exists(Path.Combine(Bin, d)) Then Directory.Delete(Path.Combine(Bin, d), True)
             Next
             bInTimer = False
-            g_sDatumZaBrisanje = ""
             Pocetak()
+            g_sDatumZaBrisanje = datumZaBrisanje
             Using t As New Timers.Timer()
                 ObradamvTimera(Nothing, Nothing, t)
             End Using

@@ -36,6 +36,7 @@ Public Class IZISUPUJobTests
         Assert.Equal("GLUK:GLU1:1:GLU:|:::ZZZ9:", Scalar(Db, "SELECT GROUP_CONCAT(CONCAT_WS(':',Analiza,HemPar,RBrHemPar,EksSifraHemPar,EksSifraAnalize) ORDER BY Analiza DESC SEPARATOR '|') FROM EUputSadrzaj WHERE IIDEUputa=@p0", iid))
         ' HB and WBC fill the panel KKS1; CRP is the own code of CRP1, which has no parameters
         Assert.Equal("KKS1:HGB1:1:HB:|KKS1:WBC1:2:WBC:|CRP1::::CRP", Scalar(Db, "SELECT GROUP_CONCAT(CONCAT_WS(':',s.Analiza,s.HemPar,s.RBrHemPar,s.EksSifraHemPar,s.EksSifraAnalize) ORDER BY s.Analiza DESC, s.HemPar SEPARATOR '|') FROM EUputSadrzaj s JOIN EUput u ON s.IIDEUputa=u.IID WHERE u.EksID='IZ-1002'"))
+        Assert.Equal("P", Scalar(Db, "SELECT NacinSlanjaRez FROM EUput WHERE EksID='IZ-1002'"))   ' a child's referral
         Assert.Equal("2", Scalar(Db, "SELECT Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRowsIZISRS'"))
         Assert.Equal("Jovanović|Milan|dr med.|IZISRS", Scalar(Db, "SELECT CONCAT_WS('|',Prezime,Ime,TitulaUzPrezimeIme,EksTag) FROM Lekar WHERE EksID='LEK-7'"))
         Assert.Equal("Hirurgija,Interna", Scalar(Db, "SELECT GROUP_CONCAT(Naziv ORDER BY Naziv) FROM Odeljenje WHERE EksID IN ('12','13')"))
