@@ -97,7 +97,11 @@ Partial Module modTelreNix
         WF(g_LogFile, Now & " Receiving...")
         Do
             sender.ReceiveTimeout = g_ReceiveAnswerTimeOut
-            Dim l_NumberOfBytes As Integer = sender.Receive(Bytes)
+            ' A read that times out counts as no bytes read; the timeout branch below ends the loop.
+            Dim l_NumberOfBytes As Integer = 0
+            On Error Resume Next
+            l_NumberOfBytes = sender.Receive(Bytes)
+            On Error GoTo 0
             Dim sDataIn As String = "", i As Long
             sComStatus = ""
             iST = 0

@@ -16,6 +16,8 @@ Public Class TelreNixTests
             If Directory.Exists(d) Then Directory.Delete(d, True)
         Next
         Pocetak()
+        ' As in a freshly started service the next tick is the first: every fifth one only retries refused visits.
+        GetType(modTelreNix).GetField("m_bCheck", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0L)
         Exec("TelreNix", "DELETE FROM Poseta WHERE IID BETWEEN 7100 AND 7199; DELETE FROM ProtokolPrijema WHERE IID BETWEEN 7100 AND 7199;" &
                 "DELETE FROM PosetaAnaliza WHERE IID BETWEEN 7100 AND 7199; DELETE FROM PosetaAnalizaHemPar WHERE IID BETWEEN 7100 AND 7199;" &
                 "DELETE FROM EUput WHERE IID BETWEEN 7100 AND 7199; DELETE FROM Lekar WHERE Lekar='L71'; DELETE FROM Odeljenje WHERE Odeljenje='O71';" &
@@ -96,6 +98,23 @@ Public Class TelreNixTests
         Assert.Equal("Razlike Poseta-Uput: Ime Marko-Nikola", Scalar("TelreNix", "SELECT EP FROM Poseta WHERE IID=7101"))
         Assert.Equal("Razlike Poseta-Uput: Ime Marko-Nikola", Scalar("TelreNix", "SELECT EksportProblem FROM EUput WHERE IID=7101"))
         Assert.Equal("", Scalar("TelreNix", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
+    End Sub
+
+    <Fact>
+    Public Sub SilentPeerGivesRAndTheTickEnds()
+        Pripremi("Marko")
+        g_ReceiveAnswerTimeOut = 2000   ' ReceiveAnswerTimeOut=2
+        Dim silent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 58007)
+        silent.Start()   ' connections complete in its backlog and are never answered
+        Try
+            ObradamvTimera(Nothing, Nothing, New Timers.Timer)
+        Finally
+            silent.Stop()
+        End Try
+
+        Assert.False(bInTimer)
+        Assert.Equal("R", Scalar("TelreNix", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
+        Assert.Equal("R", Scalar("TelreNix", "SELECT Tag FROM PosetaAnalizaHemPar WHERE IID=7101"))
     End Sub
 
     <Fact>
