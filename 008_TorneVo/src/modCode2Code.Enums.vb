@@ -1,6 +1,4 @@
 Partial Module modCode2Code
-    ' Written from their use in modCode2Code.7.vb.
-
     ' Unicode codes of the Cyrillic letters that are two letters in Latin.
     Private Enum Asc1CY As Long
         Lje_up = 1033

@@ -142,7 +142,7 @@ Partial Module modTorneVo
     ''' Builds an IN list. Numeric items stay bare and anything else is quoted with its quotes
     ''' doubled, e.g. "12, 7 ,ab'c" becomes "12,7,'ab''c'".
     ''' </summary>
-    Private Function SpisakIID(ByVal sLista As String) As String
+    Friend Function SpisakIID(ByVal sLista As String) As String
         Dim sDelovi() As String = Split(sLista, ",")
         Dim i As Integer
         Dim lBroj As Long

@@ -213,9 +213,9 @@ Partial Module modMedicRez
                             If g_XMLLogFolder <> "" Then
                                 ' The copy in the XML log folder is written only when that folder
                                 ' is set, and it uses the same file name as the export.
-                                modTorneVo.StringToFile(g_XMLLogFolder & "\" & sFileName, sResults, False)
+                                StringToFile(g_XMLLogFolder & "\" & sFileName, sResults, False)
                             End If
-                            modTorneVo.StringToFile(sFileResults, sResults, False)
+                            StringToFile(sFileResults, sResults, False)
                         End If
                     End If
 

@@ -1,7 +1,7 @@
 Partial Module modMedicRez
 
-    ' The result of one referral as XML: the content 008's NapraviResultJSON gives as JSON, read from
-    ' the same rows and formatted by the same helpers. "" when no listed analysis is verified.
+    ' The result of one referral as XML: its remark, finish flag, validator, order id and one result per
+    ' listed parameter. "" when no listed analysis is verified.
     Public Function NapraviResultXML(ByVal lIIDPosete As Long, ByVal sIIDPA As String, ByVal sIIDPAHP As String, ByVal sZUEksTag As String, ByVal sRBrUputa As String) As String
         Dim str As String
         Dim rs As ADODB.Recordset, rs1 As ADODB.Recordset, rs2 As ADODB.Recordset
@@ -49,7 +49,7 @@ Partial Module modMedicRez
                 sStr = zrTrim(sStr & vbCrLf & sHPNapomene, " " & vbCrLf & " ; ;" & vbCrLf, ";", False)
             End If
 
-            ' orderId is the number of this referral (vPosetaUput), as 008 gives it.
+            ' orderId is the number of this referral (vPosetaUput).
             Dim x As New XElement("labResult", _
                 New XElement("remark", sStr), _
                 New XElement("finish", IIf(rs.Fields("BHMKontrolisane").Value = "4", "Y", "N")), _
@@ -65,7 +65,7 @@ Partial Module modMedicRez
         NapraviResultXML = s
     End Function
 
-    ' 008's DodajParametarsku: one <result> per parameter row of the listed analyses and parameters.
+    ' One <result> per parameter row of the listed analyses and parameters.
     Private Function DodajParametarskuXML(ByVal sIIDPoseteAnalize As String, ByVal sIIDPAHP As String) As XElement
         Dim rs As ADODB.Recordset
         Dim sSQL As String
@@ -82,7 +82,7 @@ Partial Module modMedicRez
         sSQL = sSQL & "vPosetaAnalizaHemPar.DonjaVrednostN, vPosetaAnalizaHemPar.GornjaVrednostN, vPosetaAnalizaHemPar.Kontrolisao, Korisnik.JMBG AS JMBGKontrolisao, vPosetaAnalizaHemPar.VremeKontrole, "
         sSQL = sSQL & "vPosetaAnalizaHemPar.UGranicama, vPosetaAnalizaHemPar.Izmeren, vPosetaAnalizaHemPar.Kontrolisan, vPosetaAnalizaHemPar.Napomena "
         sSQL = sSQL & "FROM (vPosetaAnalizaHemPar INNER JOIN HemPar ON vPosetaAnalizaHemPar.HemPar=HemPar.HemPar) LEFT JOIN Korisnik ON vPosetaAnalizaHemPar.Kontrolisao=Korisnik.Korisnik "
-        sSQL = sSQL & "WHERE vPosetaAnalizaHemPar.IIDPoseteAnalize IN(" & sIIDPoseteAnalize & ") And vPosetaAnalizaHemPar.IID IN(" & sIIDPAHP & ")"
+        sSQL = sSQL & "WHERE vPosetaAnalizaHemPar.IIDPoseteAnalize IN(" & SpisakIID(sIIDPoseteAnalize) & ") And vPosetaAnalizaHemPar.IID IN(" & SpisakIID(sIIDPAHP) & ")"
 
         rs = zrGetRs(conn, sSQL, ADODB.CursorLocationEnum.adUseClient, 10, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, False)
 
@@ -140,7 +140,8 @@ Partial Module modMedicRez
         DodajParametarskuXML = xResults
     End Function
 
-    ' 008's formatters, on this module's settings (GeneralSekcijaParametara, read on every tick).
+    ' Result and reference value formatting, by this module's settings (GeneralSekcijaParametara, read on
+    ' every tick).
     Function FormatirajVrednostBHMRezultata(ByVal sHemPar As String, ByVal sIzmeren As String, _
                                             ByVal sKontrolisan As String, ByVal sNumFormat As String, ByVal sPrirodaVrednosti As String, _
                                             ByVal sZnak As String, ByVal dVrednostN As Double, _
@@ -343,7 +344,7 @@ Partial Module modMedicRez
         OdrediNumFormatHemPar = sRet
     End Function
 
-    ' 008's ProveriDatumeUputa, on this module's connection: fills missing referral dates.
+    ' Fills missing referral dates.
     Public Sub ProveriDatumeUputa()
         g_bConnOpen = False
         Do While Not g_bConnOpen

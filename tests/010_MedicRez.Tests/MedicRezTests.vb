@@ -25,9 +25,10 @@ Public Class MedicRezTests
         Exec(Db, "DELETE FROM Poseta WHERE IID BETWEEN 9100 AND 9399; DELETE FROM ProtokolPrijema WHERE IID BETWEEN 9100 AND 9399;" &
             "DELETE FROM PosetaAnaliza WHERE IID BETWEEN 9100 AND 9399; DELETE FROM EUput WHERE IID BETWEEN 9100 AND 9399;" &
             "DELETE FROM PosetaUput WHERE IIDPosete BETWEEN 9100 AND 9399; DELETE FROM PosetaAnalizaHemPar WHERE IIDPoseteAnalize BETWEEN 9100 AND 9399;" &
-            "DELETE FROM HemPar WHERE HemPar IN ('H91','H31','H32'); DELETE FROM Analiza WHERE Analiza='T91'; DELETE FROM Korisnik WHERE Korisnik='DR91';" &
+            "DELETE FROM HemPar WHERE HemPar IN ('H91','H31','H32'); DELETE FROM Analiza WHERE Analiza IN ('T90','T91'); DELETE FROM Korisnik WHERE Korisnik='DR91';" &
             "DELETE FROM GeneralSekcijaParametara WHERE Parametar='RefVrednostiStilStampe';" &
-            "INSERT INTO Analiza (Analiza, Naziv) VALUES ('T91', 'Biohemija'); INSERT INTO Korisnik (Korisnik, Potpis) VALUES ('DR91', 'Dr Test')")
+            "INSERT INTO Analiza (Analiza, Naziv) VALUES ('T91', 'Biohemija'); INSERT INTO Analiza (Analiza, Naziv, UzimanjeUzorka) VALUES ('T90', 'Uzorak', 'D');" &
+            " INSERT INTO Korisnik (Korisnik, Potpis) VALUES ('DR91', 'Dr Test')")
     End Sub
 
     ' A visit with its DRMEDIC referral (number 70<iid>) and one verified analysis.
@@ -56,9 +57,13 @@ Public Class MedicRezTests
         Poseta(9101)
         Parametar(9101, 9101, "H91", "4")
         Exec(Db, "INSERT INTO GeneralSekcijaParametara (Parametar, Vrednost) VALUES ('RefVrednostiStilStampe', '2')")
+        ' Visit 9100, taken first: a sampled analysis without parameter rows, written with no results.
+        Poseta(9100)
+        Exec(Db, "UPDATE PosetaAnaliza SET Analiza='T90', VremeAddNew=NOW() WHERE IID=9100")
         Tick()
 
-        Dim files = Directory.GetFiles(Rezultati)
+        Assert.Empty(XDocument.Load(Directory.GetFiles(Rezultati, "E9100_*").Single()).Descendants("result"))
+        Dim files = Directory.GetFiles(Rezultati, "E9101_*")
         Assert.Single(files)
         Assert.StartsWith("E9101_709101_9101_01_BrojUzorka_S9101_", Path.GetFileName(files(0)))
         Dim x = XDocument.Load(files(0)).Root
@@ -74,7 +79,7 @@ Public Class MedicRezTests
 
         ' Exported rows are not exported again.
         Tick()
-        Assert.Single(Directory.GetFiles(Rezultati))
+        Assert.Equal(2, Directory.GetFiles(Rezultati).Length)
     End Sub
 
     <Fact>
