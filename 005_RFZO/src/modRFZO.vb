@@ -995,6 +995,9 @@ Module modRFZO
                 g_RFZOServer = (Mid(strConfiguration, CInt(i1 + Len(" /RFZOServer=")), CInt(i2 - i1 - Len(" /RFZOServer="))))
             End If
         End If
+        If g_RFZOServer = "" Then
+            g_RFZOServer = "https://webapp.rfzo.rs:443"
+        End If
         g_TimerCheckInterval = 10000
         g_TimerCheckCount = 3
     End Sub
@@ -1005,9 +1008,9 @@ Module modRFZO
         GETRFZOInfo = ""
         Select Case sTip
             Case "RFZO", "RFZOOBV"
-                BaseUrl = If(g_RFZOServer <> "", g_RFZOServer, "https://webapp.rfzo.rs:443") & "/RFZOService/api"
+                BaseUrl = g_RFZOServer & "/RFZOService/api"
             Case "RIL"
-                BaseUrl = If(g_RFZOServer <> "", g_RFZOServer, "https://webapp.rfzo.rs:443") & "/RilService/api"
+                BaseUrl = g_RFZOServer & "/RilService/api"
         End Select
         Select Case sTip
             Case "RFZO", "RFZOOBV"
