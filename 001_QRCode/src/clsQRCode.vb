@@ -124,8 +124,10 @@ Public Class clsQRCode
         ' getting an empty string back instead of the path.
         Try
             image = encoder.Encode(text)
-            ' The file is always written as a bitmap, whatever extension the path carries.
-            image.Save(path, System.Drawing.Imaging.ImageFormat.Bmp)
+            Using image
+                ' The file is always written as a bitmap, whatever extension the path carries.
+                image.Save(path, System.Drawing.Imaging.ImageFormat.Bmp)
+            End Using
             return_path = path
         Catch ex As Exception
             return_path = ""
@@ -140,12 +142,13 @@ Public Class clsQRCode
         Dim str_output As String
 
         ' Nothing is caught here: a missing or unreadable file raises straight to the caller.
-        Dim bmp As New System.Drawing.Bitmap(path)
+        Using bmp As New System.Drawing.Bitmap(path)
 
-        Dim decoder As New Codec.QRCodeDecoder
-        Dim str_qrcodeContent As String = decoder.decode(New Codec.Data.QRCodeBitmapImage(bmp))
+            Dim decoder As New Codec.QRCodeDecoder
+            Dim str_qrcodeContent As String = decoder.decode(New Codec.Data.QRCodeBitmapImage(bmp))
 
-        str_output = str_qrcodeContent
+            str_output = str_qrcodeContent
+        End Using
 
         Return str_output
 
