@@ -112,7 +112,7 @@ Public Sub New()
             ' u zadnjih min sec se nista nije desilo, obrada nije zavrsena.
             ' Iskljucujem mvTimer
             mvTimer.Stop()
-            mvTimer.Interval = 0
+            mvTimer.Interval = g_TimerInterval
             mvTimer.Enabled = False
             WF(g_LogFile, "Stopiran mvTimer jer je u bInTimer=True")
 
