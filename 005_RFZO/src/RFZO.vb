@@ -53,13 +53,13 @@ Public Class RFZOServis
         g_Conn = Nothing
         mvTimer.Stop()
         mvTimer.Enabled = False
-        mvTimer = Nothing
         ' Errors from the handler removal below are ignored so that OnStop always completes.
         On Error Resume Next
 
         RemoveHandler mvTimer.Elapsed, AddressOf mvTimer_Elapsed
         RemoveHandler mvTimerCheck.Elapsed, AddressOf mvTimerCheck_Elapsed
         On Error GoTo 0
+        mvTimer = Nothing
     End Sub
     Private Sub mvTimer_Elapsed(ByVal pSender As Object, ByVal pArgs As System.Timers.ElapsedEventArgs)
         ' When bInTimer is set, this tick stops mvTimer and returns without re-enabling it, so the
