@@ -333,6 +333,7 @@ Module modRFZO
         End If
         If bInTimer Then Exit Sub
         bInTimer = True
+        On Error Resume Next
         If (ix_MINUTE >= 100) Or (ix_MINUTE = 0) Then
             OpenOsiConn()
             ix_MINUTE = 1
@@ -522,7 +523,7 @@ Module modRFZO
                                     WF(g_LogFile, "Greška pri instaciranju RFZOService.RzzoServiceClient" & vbCrLf & Err.Description & vbCrLf)
                                 End If
                                 Err.Clear()
-                                On Error GoTo 0
+                                On Error Resume Next
                                 xml = GETRFZOInfo(objXmlHttp, TipZahteva, IIf(lWSDL = 1, "RFZO", "RFZOOBV"), sBZK & ";" & sLBO, lErrNumber, sErrDescription)
                                 WF(g_LogFile, "Poziv " & lWSDL & ": " & xml)
                                 sErrDescription = Replace(Replace(sErrDescription, """", " "), "'", " ")
@@ -649,7 +650,7 @@ Module modRFZO
                             Next lWSDL
                             On Error Resume Next
                             objXmlHttp = Nothing
-                            On Error GoTo 0
+                            On Error Resume Next
                             sSQL = sSQL & ",Prezime='" & sPrezime & "'"
                             sSQL = sSQL & ",Ime='" & sIme & "'"
                             sSQL = sSQL & ",ImeRoditelja='" & sSrednjeIme & "'"
@@ -868,7 +869,7 @@ Module modRFZO
         Dim strInfoString As String
         strInfoString = "101,1010;102,1011;104,1014;105,1710;106,1711;108,1017;109,1015;110,1013;112,1020;113,1610;114,1611;115,1111;116,1110;117,1018;120,2110;124,1912;125,1612;126,1016;201,1311;202,1311;203,1312;2014,1311;205,1311;206,1310;"
         strInfoString = strInfoString & "207,1010;208,1311;209,1311;210,1312;211,1312;212,1311;213,1311;214,1311;215,1312;216,1313;217,1312;218,1311;219,1314;220,1314;221,1612;222,1612;224,1111;302,1410;303,1410;304,1410;306,1410;307,1410;308,1411;309,1410;401,1210;402,1213;411,1810;412,1811;413,1812;414,1813;415,1814;416,1815;417,1816;418,1817;419,1818;420,1819;421,1820;422,1821;423,1822;431,1910;432,1911;434,1913;441,1510;442,1511;444,1512;445,1513;446,1514;447,1515;448,1516;"
-        strInfoString = strInfoString & "449,1517;450,1518;451,1519;461,1713;462,1714;501,1210;502,1111;404,2020;1712,1712;2010,2010,2011;2012,2012;2013,2013;425,1815;426,1823;230,1311;225,1612;2014,2014;2015,2015;2016,2016;2017,2017;130,1010;131;1520;132,1010;232,1612;233,1311;231,1311;9010,9010;103,1012;107,1019;111,1016;118,1010;223,1612;301,1410;305,1410;424,1823;443,1511;1211,1211;1824,1824;1825,1825;9110,9110"
+        strInfoString = strInfoString & "449,1517;450,1518;451,1519;461,1713;462,1714;501,1210;502,1111;404,2020;1712,1712;2010,2010,2011;2012,2012;2013,2013;425,1815;426,1823;230,1311;225,1612;2014,2014;2015,2015;2016,2016;2017,2017;130,1010;131,1520;132,1010;232,1612;233,1311;231,1311;9010,9010;103,1012;107,1019;111,1016;118,1010;223,1612;301,1410;305,1410;424,1823;443,1511;1211,1211;1824,1824;1825,1825;9110,9110"
         g_NumberDecimalSeparator = System.Threading.Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator.ToString()
         g_DateFormat = System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.ShortDatePattern.ToString()
         g_TimeFormat = System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.LongTimePattern.ToString()
