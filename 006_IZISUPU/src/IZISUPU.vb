@@ -4,6 +4,7 @@ Public Class IZISUPU
 
     Private mvTimer As New System.Timers.Timer()
     Private mvTimerCheck As New System.Timers.Timer()
+    Private mvJobRunning As Boolean = False
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' Add code here to start your service. Your service will start receiving commands from the Service Control Manager.
         AddHandler mvTimer.Elapsed, AddressOf mvTimer_Elapsed
@@ -38,13 +39,18 @@ Public Class IZISUPU
             mvTimer.Enabled = False
             Exit Sub
         Else
+            mvJobRunning = True
             bInTimer = True
             ' The timer is stopped before the job runs, so it cannot fire again on another thread
             ' while the job is still going.
             mvTimer.Stop()
             mvTimer.Enabled = False
 
-            ObradamvTimera(pSender, pArgs, mvTimer)
+            Try
+                ObradamvTimera(pSender, pArgs, mvTimer)
+            Finally
+                mvJobRunning = False
+            End Try
             ' Later runs start 30 seconds after the previous job returns, not on a fixed schedule.
             mvTimer.Interval = 30000
             mvTimer.Enabled = True
@@ -56,16 +62,18 @@ Public Class IZISUPU
     Private Sub mvTimerCheck_Elapsed(ByVal pSender As Object, ByVal pArgs As System.Timers.ElapsedEventArgs)
         ''Podesavam bInTimer na false -da se timer obradi odmah kad padne inTimer na false   
         g_lRadi += 1
-        ' With a count of 5, every fifth tick resets the counter to 0 and re-arms the job.
+        ' With a count of 5, every fifth tick resets the counter to 0 and re-arms the job unless it is still running.
         If g_lRadi >= g_TimerCheckCount Then
             g_lRadi = 0
             ' Errors are ignored only while re-arming the timer; the file cleanup below can still
             ' throw.
             On Error Resume Next
-            bInTimer = False
-            mvTimer.Interval = g_TimerInterval
-            mvTimer.Enabled = True
-            mvTimer.Start()
+            If Not mvJobRunning Then
+                bInTimer = False
+                mvTimer.Interval = g_TimerInterval
+                mvTimer.Enabled = True
+                mvTimer.Start()
+            End If
             On Error GoTo 0
             ' Log files use a cutoff of one day back, and the two referral-archive folders use two
             ' days back.
