@@ -74,8 +74,8 @@ Module JsonExtensions
         On Error Resume Next
         oFile = New StreamWriter(sFilePath)
         oFile.Write(sText)
-        On Error GoTo 0
         oFile.Close()
+        On Error GoTo 0
         oFile = Nothing
     End Sub
 
@@ -305,6 +305,8 @@ Module JsonExtensions
                 zrSetDefaultValues(rs, "")
 
                 rs.UpdateBatch()
+                rs.Close()
+            Else
                 rs.Close()
             End If
         End If
@@ -952,7 +954,6 @@ Module JsonExtensions
                             ' a comma, and the match ignores case.
                             If InStr(1, g_AnalizeHitno, "," & rsnext("Analiza").Value & ",", vbTextCompare) > 0 Then
                                 sSQL = "UPDATE EUput SET Prioritet='4' WHERE IID=" & rsUput("IID").Value
-                                conn.Execute(sSQL)
                                 On Error Resume Next
                                 conn.Execute(sSQL)
                                 nErrNumber = Err.Number
@@ -970,7 +971,6 @@ Module JsonExtensions
                             ' Same comma-wrapped, case-insensitive match against g_AnalizePrint.
                             If InStr(1, g_AnalizePrint, "," & rsnext("Analiza").Value & ",", vbTextCompare) > 0 Then
                                 sSQL = "UPDATE EUput SET NacinSlanjaRez='P' WHERE IID=" & rsUput("IID").Value
-                                conn.Execute(sSQL)
                                 On Error Resume Next
                                 conn.Execute(sSQL)
                                 nErrNumber = Err.Number
@@ -1021,11 +1021,13 @@ Module JsonExtensions
                 WF(g_LogFile, Now() & " Odeljenja: " & Err.Description)
             End If
 
+            Err.Clear()
             AzurirajSifarnikDijagnoza(conn, zrNz("" & rsUput("Dijagnoza").Value, ""))
             If Err.Number <> 0 Then
                 sDate = Format(Now(), "yyyyMMddHHmmss")
                 WF(g_LogFile, sDate & " Dijagnoze: " & Err.Description)
             End If
+            Err.Clear()
             AzurirajSifarnikVidova(conn, zrNz("" & rsUput("Vid").Value, ""))
             If Err.Number <> 0 Then
                 sDate = Format(Now(), "yyyyMMddHHmmss")
