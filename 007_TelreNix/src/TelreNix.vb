@@ -37,7 +37,7 @@ Partial Module modTelreNix
                     bOK = False
                     rsData1.Close()
                 Else
-                    If rsData1.Fields("BrojUputa").Value <> "" And rsData1.Fields("BrojUputa").Value <> "0" Then 'ako postoji broj uputa.
+                    If "" & rsData1.Fields("BrojUputa").Value <> "" And "" & rsData1.Fields("BrojUputa").Value <> "0" Then 'ako postoji broj uputa.
                         rsData2 = zrGetRs(conn, "SELECT IID,Prezime,Ime,DatumRodjenja,Pol,ImeRoditelja,JMBG FROM EUput WHERE Broj='" & Replace("" & rsData1.Fields("BrojUputa").Value, "'", "''") & "'", CursorLocationEnum.adUseClient, 1, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly, False)
                         If Not (rsData2.BOF Or rsData2.EOF) Then
                             lIIDEUputa = rsData2.Fields("IID").Value
@@ -46,6 +46,8 @@ Partial Module modTelreNix
                             rsData2.Close()
                             rsData1.Close()
                         End If
+                    Else
+                        rsData1.Close()
                     End If
                 End If
             Else
@@ -72,6 +74,8 @@ Partial Module modTelreNix
                         rsData1.Close()
                         rsData2.Close()
                     End If
+                Else
+                    rsData2.Close()
                 End If
             Else
                 rsData2.Close()
@@ -316,7 +320,7 @@ Partial Module modTelreNix
             If nIfParentheses = 1 Then
                 Dim segSearch As String
                 segSearch = Mid(segFrom, i, j - i)
-                Do While UBound(Split(segSearch, "(")) <> UBound(Split(segSearch, ")"))
+                Do While UBound(Split(segSearch, "(")) <> UBound(Split(segSearch, ")")) Or Mid(segFrom, j, 1) <> ")"
                     j = j + 1
                     If j > Len(segFrom) Then GoTo ExitError
                     segSearch = Mid(segFrom, i, j - i)
@@ -333,7 +337,7 @@ Partial Module modTelreNix
         If segRek = True Then
             Pos = 1
             j = 0
-            Count = i + 1
+            Count = i
             Do While Pos > 0 And Count <= nLenFrom
                 If Mid(segFrom, Count, nLenBegin) = segBegin Then
                     Pos = Pos + 1
@@ -453,13 +457,15 @@ Public Class TelreNix
         WF(g_LogFile, "OnStop")
         mvTimer.Stop()
         mvTimer.Enabled = False
-        mvTimer = Nothing
+        mvTimerCheck.Stop()
+        mvTimerCheck.Enabled = False
 
         ' Failures while detaching handlers or closing g_rsPartial are ignored, so g_rsPartial is
         ' still cleared.
         On Error Resume Next
         RemoveHandler mvTimer.Elapsed, New ElapsedEventHandler(AddressOf Me.mvTimer_Elapsed)
         RemoveHandler mvTimerCheck.Elapsed, New ElapsedEventHandler(AddressOf Me.mvTimerCheck_Elapsed)
+        mvTimer = Nothing
         g_rsPartial.Close()
         On Error GoTo 0
 
