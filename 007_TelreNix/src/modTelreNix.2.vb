@@ -321,7 +321,7 @@ Partial Module modTelreNix
         f = New StreamWriter(sFilePath)
         f.Write(s)
         On Error GoTo 0
-        f.Close()
+        If Not f Is Nothing Then f.Close()
         f = Nothing
 
     End Sub
@@ -449,6 +449,7 @@ Partial Module modTelreNix
         g_SQL = g_SELECT & " WHERE " & g_WHERE & " ORDER BY " & g_ORDERBY
         s = g_SQL
 
+        rs.Close()
         rs = New ADODB.Recordset
         rs.CursorLocation = CursorLocationEnum.adUseClient
         rs.LockType = LockTypeEnum.adLockOptimistic
@@ -528,6 +529,7 @@ Partial Module modTelreNix
             WF(g_LogFile, VB.Now & " Greška pri dohvatanju kandidata za slanje: " & lErr & vbNewLine & sErr)
         End If
 
+        If Not rs2 Is Nothing Then rs2.Close()
         DajKandidateZaESlanje = rs
 
         g_lRadi = 0
