@@ -115,8 +115,8 @@ Partial Module modTelreNix
                 ' Detaching the client-side recordset keeps its rows readable without the
                 ' connection.
                 rsPoseta.ActiveConnection = Nothing
-                WF(g_LogFile, Now() & " Pacijent: BrojUputa=" & rsPoseta("BrojUputa").Value & " JMBG=" & rsPoseta("JMBG").Value & " BZK=" & rsPoseta("BZK").Value & " LBO=" & rsPoseta("LBO").Value & " PrezimeIme=" & rsPoseta("Prezime").Value & " " & rsPoseta("Ime").Value & " DatumProtokola=" & rsPoseta("Datum").Value & " BrojUzorka=" & rsPoseta("BrojUzorka").Value & " MCBBrojUzorka=" & rsPoseta("MCBBrojUzorka").Value)
                 If Not (rsPoseta.BOF Or rsPoseta.EOF) Then
+                    WF(g_LogFile, Now() & " Pacijent: BrojUputa=" & rsPoseta("BrojUputa").Value & " JMBG=" & rsPoseta("JMBG").Value & " BZK=" & rsPoseta("BZK").Value & " LBO=" & rsPoseta("LBO").Value & " PrezimeIme=" & rsPoseta("Prezime").Value & " " & rsPoseta("Ime").Value & " DatumProtokola=" & rsPoseta("Datum").Value & " BrojUzorka=" & rsPoseta("BrojUzorka").Value & " MCBBrojUzorka=" & rsPoseta("MCBBrojUzorka").Value)
 
                     sEksIDPosete = "" & rsPoseta("BrojUputa").Value
 
@@ -675,20 +675,24 @@ Partial Module modTelreNix
 
                                 sPDFFile = ""
                                 ' A blank file name leaves sPDFFile empty, so the next block also
-                                ' runs and clears PDFFileName. An error from Dir is swallowed and
-                                ' treated as a missing file.
+                                ' runs and clears PDFFileName. An error from Dir is logged and
+                                ' leaves the stored file name as it is.
                                 If sPDFFileName <> "" Then
                                     On Error Resume Next
                                     sPDFFile = Dir(sPDFFileName, FileAttribute.Normal)
+                                    lErr = Err.Number
+                                    sErr = Err.Description
                                     On Error GoTo 0
                                 Else
                                     WF(g_LogFile, "Za Poseta.IID=" & rsPoseta("IID").Value & " nije popunjeno obelezje PDFFileName, azuriram PDFVreme na poseti na NULL.")
                                     conn.Execute("UPDATE Poseta SET PDFVreme=NULL WHERE IID=" & rsPoseta("IID").Value)
                                 End If
 
-                                If sPDFFile = "" Then
+                                If sPDFFile = "" And lErr = 0 Then
                                     WF(g_LogFile, "Za Poseta.IID=" & rsPoseta("IID").Value & " ne postoji fajl " & sPDFFileName & " na harddisku, azuriram PDFVreme na poseti na NULL.")
                                     conn.Execute("UPDATE Poseta SET PDFVreme=NULL,PDFFileName='' WHERE IID=" & rsPoseta("IID").Value)
+                                ElseIf lErr <> 0 Then
+                                    WF(g_LogFile, lErr & " - " & sErr & vbCrLf & sPDFFileName)
                                 Else
                                     sPDFFileEncoded = EncodeFile(sPDFFileName, "")
 
@@ -820,7 +824,7 @@ Partial Module modTelreNix
                 WF(g_LogFile, lErr & " - " & sErr & vbCrLf & sSQL)
             End If
 
-            rsPoseta.Close()
+            If rsPoseta.State <> ADODB.ObjectStateEnum.adStateClosed Then rsPoseta.Close()
             rsPoseta = Nothing
 
             rsERezultat.MoveNext()
