@@ -330,7 +330,7 @@ Partial Module modTelreNix
                 rsSlanje = DajKandidateZaESlanje(0, "'P'")
             Else
                 rsSlanje = DajKandidateZaESlanje(0, "'','I','D','O'")
-                If rsSlanje.RecordCount = 0 Then rsSlanje = DajKandidateZaESlanje(0, "'R','D','T'")
+                If rsSlanje.State <> 1 OrElse rsSlanje.RecordCount = 0 Then rsSlanje = DajKandidateZaESlanje(0, "'R','D','T'")
             End If
             If Not rsSlanje Is Nothing Then
                 If rsSlanje.State = 1 Then
@@ -397,7 +397,7 @@ Partial Module modTelreNix
         ' The whole file is read into memory, and CInt limits it to 2 GB. An empty file gives an
         ' empty string. With an empty destfile the encoded text is only returned; otherwise
         ' destfile is overwritten.
-        Dim reader As New FileStream(srcFile, FileMode.Open)
+        Dim reader As New FileStream(srcFile, FileMode.Open, FileAccess.Read, FileShare.Read)
 
         Dim byteData(CInt(reader.Length) - 1) As Byte
         reader.Read(byteData, 0, CInt(reader.Length))
