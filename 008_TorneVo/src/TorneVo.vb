@@ -76,15 +76,17 @@ Public Class TorneVo
 
     Protected Overrides Sub OnStop()
         WF(g_LogFile, "OnStop")
-        mvTimer.Stop()
-        mvTimer.Enabled = False
-        mvTimer = Nothing
+        mvTimerCheck.Stop()
 
         On Error Resume Next
             
             RemoveHandler mvTimer.Elapsed, AddressOf mvTimer_Elapsed
             RemoveHandler mvTimerCheck.Elapsed, AddressOf mvTimerCheck_Elapsed
         On Error GoTo 0
+
+        mvTimer.Stop()
+        mvTimer.Enabled = False
+        mvTimer = Nothing
     End Sub
 
     Private Sub mvTimer_Elapsed(ByVal pSender As Object, ByVal pArgs As System.Timers.ElapsedEventArgs)
