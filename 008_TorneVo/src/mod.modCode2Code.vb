@@ -136,7 +136,7 @@ Partial Module modCode2Code
                 ' map has priority. mapDC is scanned only when map had no matching row.
                 If m_MapIndex = 0 Then
                     For i = 1 To UBound(mapDC)
-                        If Argument = mapDC(i, m_SourceCol, m_SourceLevel) Then
+                        If Argument = mapDC(i, SourceCol, SourceLevel) Then
                             RetVal = mapDC(i, DestCol, DestLevel)
                             m_MapIndex = i
                             m_blnDC = True
