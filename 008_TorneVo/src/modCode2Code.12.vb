@@ -166,6 +166,8 @@ Partial Module modCode2Code
                         Else
                             s_Char = s_Char & Chr(0)
                         End If
+                    Else
+                        s_Char = s_Char & Chr(0)
                     End If
                 End If
             Case 78
@@ -226,6 +228,8 @@ Partial Module modCode2Code
                         Else
                             s_Char = s_Char & Chr(0)
                         End If
+                    Else
+                        s_Char = s_Char & Chr(0)
                     End If
                 End If
             Case 110
