@@ -399,7 +399,7 @@ End Function
                         If m_MapIndex Then
                             If m_blnDC Then
                                 If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then
-                                    s = ChrW(mapDC(m_MapIndex, m_DestCol, 1)) & s
+                                    s = s & ChrW(mapDC(m_MapIndex, m_DestCol, 1))
                                 Else
                                     ' When there is no table code, 0 is added so the output stays
                                     ' a two-character unit.
