@@ -217,11 +217,11 @@ Module modCode2Code
                     Temp = ChrW(GetAdequateAscii(ch, J, 0, 0, 0, 0, 0))
                     If m_MapIndex Then
                         If m_blnDC Then
-                            If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then
+                            If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
                                 Temp = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & Temp
                             End If
                         Else
-                            If map(m_MapIndex, m_DestCol, 1) >= 0 Then
+                            If map(m_MapIndex, m_DestCol, 2) >= 0 Then
                                 Temp = ChrW(map(m_MapIndex, m_DestCol, 2)) & Temp
                             End If
                         End If
@@ -293,11 +293,11 @@ Module modCode2Code
                     Temp = ChrW(GetAdequateAscii(ch, -1, 0, 0, 0, 0, 0))
                     If m_MapIndex Then
                         If m_blnDC Then
-                            If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then
+                            If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
                                 Temp = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & Temp
                             End If
                         Else
-                            If map(m_MapIndex, m_DestCol, 1) >= 0 Then
+                            If map(m_MapIndex, m_DestCol, 2) >= 0 Then
                                 Temp = ChrW(map(m_MapIndex, m_DestCol, 2)) & Temp
                             End If
                         End If
