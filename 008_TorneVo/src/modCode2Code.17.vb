@@ -203,11 +203,11 @@ GotMatch6:
                         Res = ChrW(GetAdequateAscii(Code, Code2, 0, 0, 0, 0, 0))
                         If m_MapIndex Then
                             If m_blnDC Then
-                                If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then
+                                If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
                                     Res = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & Res
                                 End If
                             Else
-                                If map(m_MapIndex, m_DestCol, 1) >= 0 Then
+                                If map(m_MapIndex, m_DestCol, 2) >= 0 Then
                                     Res = ChrW(map(m_MapIndex, m_DestCol, 2)) & Res
                                 End If
                             End If
@@ -220,7 +220,7 @@ GotMatch6:
                     Res = ChrW(GetAdequateAscii(Code, -1, 0, 0, 0, 0, 0))
                     If m_MapIndex Then
                         If m_blnDC Then
-                            If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then
+                            If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
                                 Res = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & Res
                             End If
                         Else
@@ -282,11 +282,11 @@ GotMatch7:
                     Res = ChrW(GetAdequateAscii(Code, -1, 0, 0, 0, 0, 0))
                     If m_MapIndex Then
                         If m_blnDC Then
-                            If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then
+                            If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
                                 Res = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & Res
                             End If
                         Else
-                            If map(m_MapIndex, m_DestCol, 1) >= 0 Then
+                            If map(m_MapIndex, m_DestCol, 2) >= 0 Then
                                 Res = ChrW(map(m_MapIndex, m_DestCol, 2)) & Res
                             End If
                         End If
