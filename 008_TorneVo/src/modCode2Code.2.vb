@@ -195,24 +195,24 @@ Partial Module modCode2Code
                 Case 323 'Ń
                     If S1 < L Then
                         uFirst = AscW(Mid(Source, S1 + 1, 1))
-                        Select Case AscS
+                        Select Case uFirst
                             Case 353: s = "nj" : S1 = S1 + 1
                             Case 378: s = "dž" : S1 = S1 + 1
                             Case 8482: s = "lj" : S1 = S1 + 1
                             Case Else: s = ChrW(GetAdequateAscii(uFirst, AscS, 2, 5, 1, 1, 1))
+                                If m_MapIndex <> 0 Then
+                                    If m_blnDC Then
+                                        If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
+                                            s = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & s
+                                        End If
+                                    Else
+                                        If map(m_MapIndex, m_DestCol, 2) >= 0 Then
+                                            s = ChrW(map(m_MapIndex, m_DestCol, 2)) & s
+                                        End If
+                                    End If
+                                    S1 = S1 + 1
+                                End If
                         End Select
-                        If m_MapIndex <> 0 Then
-                            If m_blnDC Then
-                                If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
-                                    s = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & s
-                                End If
-                            Else
-                                If map(m_MapIndex, m_DestCol, 2) >= 0 Then
-                                    s = ChrW(map(m_MapIndex, m_DestCol, 2)) & s
-                                End If
-                            End If
-                            S1 = S1 + 1
-                        End If
                     Else
                         s = ChrW(GetAdequateAscii(AscS, -1, 0, 0, 0, 0, 0))
                         If m_MapIndex <> 0 Then
