@@ -185,9 +185,9 @@ Private Function YUSCIILATToCYROFFICE(ByVal Source As String, Optional ConvDj As
                                     tmp = ChrW(1026)
                                     I = I + 1
                                 Else
-                                    ' Without ConvDj, the D stays Latin and the following j/J is
-                                    ' copied on the next pass.
-                                    tmp = "D"
+                                    ' Without ConvDj, the D becomes its Cyrillic letter and the
+                                    ' following j/J is copied on the next pass.
+                                    tmp = ChrW(1044)
                                 End If
                             Case 76 'LJ
                                 tmp = ChrW(1033)
@@ -196,11 +196,11 @@ Private Function YUSCIILATToCYROFFICE(ByVal Source As String, Optional ConvDj As
                                 tmp = ChrW(1034)
                                 I = I + 1
                             Case 100 'dJ
-                                tmp = "d"
+                                tmp = ChrW(1076)
                             Case 108 'lJ
-                                tmp = "l"
+                                tmp = ChrW(1083)
                             Case 110 'nJ
-                                tmp = "n"
+                                tmp = ChrW(1085)
                         End Select
                     Case 96 'Enclitic `
                         Select Case ascCur
@@ -220,7 +220,7 @@ Private Function YUSCIILATToCYROFFICE(ByVal Source As String, Optional ConvDj As
                                     tmp = ChrW(1026)
                                     I = I + 1
                                 Else
-                                    tmp = "D"
+                                    tmp = ChrW(1044)
                                 End If
                             Case 76 'Lj
                                 tmp = ChrW(1033)
@@ -233,7 +233,7 @@ Private Function YUSCIILATToCYROFFICE(ByVal Source As String, Optional ConvDj As
                                     tmp = ChrW(1106)
                                     I = I + 1
                                 Else
-                                    tmp = "d"
+                                    tmp = ChrW(1076)
                                 End If
                             Case 108 'lj
                                 tmp = ChrW(1113)
