@@ -306,7 +306,7 @@ Partial Module modCode2Code
 				If m_blnDC Then
 					If mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c_Renamed = c_Renamed & ChrW(mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16))
 				Else
-					If map(m_MapIndex, m_DestCol, MapKolone.UTF8) >= 0 Then c_Renamed = c_Renamed & ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF16))
+					If map(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c_Renamed = c_Renamed & ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF16))
 				End If
 			Else
 				' With no table, the second character of each pair is vbNullChar.
@@ -364,7 +364,7 @@ Partial Module modCode2Code
 						If m_blnDC Then
 							If mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c_Renamed = c_Renamed & ChrW(mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16))
 						Else
-							If map(m_MapIndex, m_DestCol, MapKolone.UTF8) >= 0 Then c_Renamed = c_Renamed & ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF16))
+							If map(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c_Renamed = c_Renamed & ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF16))
 						End If
 					Else
 						c_Renamed = c_Renamed & vbNullChar
@@ -410,7 +410,7 @@ Partial Module modCode2Code
 				Case 272
 					' Advancing i here consumes the second character of the pair, so the For loop
 					' does not convert it again.
-					i = i + 1
+					If i < srcLen Then i = i + 1
 					AsciiCode = AscW(Mid(Source, i, 1))
 					Select Case AsciiCode
 						Case 352
@@ -424,7 +424,7 @@ Partial Module modCode2Code
 					End Select
 					
 				Case 323
-					i = i + 1
+					If i < srcLen Then i = i + 1
 					AsciiCode = AscW(Mid(Source, i, 1))
 					Select Case AsciiCode
 						Case 353
@@ -439,7 +439,7 @@ Partial Module modCode2Code
 					
 				Case 196, 313
 					AsciiLat = AsciiCode
-					i = i + 1
+					If i < srcLen Then i = i + 1
 					AsciiCode = AscW(Mid(Source, i, 1))
 					' AsciiLat passes the lead value so that GetAdequateAscii can resolve the
 					' pair.
