@@ -17,6 +17,10 @@ Partial Module modCode2Code
             asciiCode = AscW(Mid$(Source, i, 1))
             Select Case asciiCode
             Case AscW("Đ")
+                If i = size Then
+                    c = ChrW(GetAdequateAscii(asciiCode, -1, 0, 0, 0, 0, 0))
+                    Exit Select
+                End If
                 ' This is the lead character of a pair. Raising the loop counter inside the For
                 ' makes Next skip the second character, so two inputs become one output.
                 i = i + 1
@@ -42,6 +46,10 @@ Partial Module modCode2Code
                     c = ChrW(GetAdequateAscii(asciiCode, AscW("Đ"), 0, 0, 0, 0, 0))
                 End Select
             Case AscW("Ń")
+                If i = size Then
+                    c = ChrW(GetAdequateAscii(asciiCode, -1, 0, 0, 0, 0, 0))
+                    Exit Select
+                End If
                 i = i + 1
                 asciiCode = AscW(Mid$(Source, i, 1))
                 Select Case asciiCode
@@ -305,6 +313,10 @@ FR:
             asciiCode = AscW(Mid$(Source, i, 1))
             Select Case asciiCode
             Case AscW("Đ")
+                If i = size Then
+                    c = ChrW(GetAdequateAscii(asciiCode, -1, 0, 0, 0, 0, 0))
+                    Exit Select
+                End If
                 i = i + 1
                 asciiCode = AscW(Mid$(Source, i, 1))
                 Select Case asciiCode
@@ -330,6 +342,10 @@ FR:
                     c = ChrW(GetAdequateAscii(asciiCode, AscW("Đ"), 0, 0, 0, 0, 0))
                 End Select
             Case AscW("Ń")
+                If i = size Then
+                    c = ChrW(GetAdequateAscii(asciiCode, -1, 0, 0, 0, 0, 0))
+                    Exit Select
+                End If
                 i = i + 1
                 asciiCode = AscW(Mid$(Source, i, 1))
                 Select Case asciiCode
@@ -379,6 +395,10 @@ FR:
             asciiCode = AscW(Mid$(Source, i, 1))
             Select Case asciiCode
             Case AscW("Đ")
+                If i = size Then
+                    c = ChrW(GetAdequateAscii(asciiCode, -1, 0, 0, 0, 0, 0))
+                    Exit Select
+                End If
                 i = i + 1
                 asciiCode = AscW(Mid$(Source, i, 1))
                 Select Case asciiCode
@@ -402,6 +422,10 @@ FR:
                     c = ChrW(GetAdequateAscii(asciiCode, AscW("Đ"), 0, 0, 0, 0, 0))
                 End Select
             Case AscW("Ń")
+                If i = size Then
+                    c = ChrW(GetAdequateAscii(asciiCode, -1, 0, 0, 0, 0, 0))
+                    Exit Select
+                End If
                 i = i + 1
                 asciiCode = AscW(Mid$(Source, i, 1))
                 Select Case asciiCode
