@@ -228,8 +228,8 @@ Partial Module modCode2Code
                             I = k + 2
                             Exit For
                         Else
-                            Mid(Result, j, 1) = Mid(Source, k, 1)
-                            j = j + 1
+                            Mid(Result, j, 2) = ChrW(AscW(Mid(Source, k, 1)) And &HFF) & ChrW(AscW(Mid(Source, k, 1)) \ 256)
+                            j = j + 2
                         End If
                     Next k
                 End If
