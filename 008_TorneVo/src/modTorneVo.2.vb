@@ -14,7 +14,7 @@ Partial Module modTorneVo
         Dim bRet As Boolean
         bRet = False
     
-        If Len(strBroj) = 13 And IsNumeric(strBroj) And (InStr(1, strBroj, ".") = 0) Then
+        If Len(strBroj) = 13 And IsNumeric(strBroj) And (InStr(1, strBroj, ".") = 0) And (strBroj Like "#############") Then
             ' Numbers with "66" in digits 8 and 9 are accepted without any checksum test.
             If Mid(strBroj, 8, 2) = "66" Then
                 bRet = True
@@ -398,7 +398,8 @@ Partial Module modTorneVo
     Function GetSysTime() As String
         ' Gives yyyyMMddHHmmss followed by milliseconds without zero padding, so 7 ms adds one
         ' digit and 123 ms adds three.
-        GetSysTime = Replace(Replace(Replace(Replace(Format$(DateTime.Now, "yyyy-MM-dd HH:mm:ss") + "." + CStr(DateTime.Now.Millisecond), "-", ""), ":", ""), ".", ""), " ", "")
+        Dim dNow As Date = DateTime.Now
+        GetSysTime = Replace(Replace(Replace(Replace(Format$(dNow, "yyyy-MM-dd HH:mm:ss") + "." + CStr(dNow.Millisecond), "-", ""), ":", ""), ".", ""), " ", "")
     End Function
 
 
