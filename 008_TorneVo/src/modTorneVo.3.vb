@@ -87,6 +87,7 @@ Partial Module modTorneVo
 
         ' Replaces the recordset built above; if the query fails, this unopened recordset is what
         ' gets returned.
+        rsResult_BHMPIS.Close()
         rsResult_BHMPIS = New ADODB.Recordset
         rsResult_BHMPIS.CursorLocation = CursorLocationEnum.adUseClient
         rsResult_BHMPIS.LockType = LockTypeEnum.adLockOptimistic
@@ -177,6 +178,11 @@ Partial Module modTorneVo
             Call WF(g_LogFile, Now & " Broj uputa za slanje: " & rsResult_BHMPIS.RecordCount)
         Else
             Call WF(g_LogFile, Now & " Greška pri dohvatanju kandidata za slanje: " & lErr & vbCrLf & sErr)
+        End If
+
+        If rsResult_BHMPIS_Distinct IsNot Nothing Then
+            rsResult_BHMPIS_Distinct.Close()
+            rsResult_BHMPIS_Distinct = Nothing
         End If
 
         DajKandidateZaESlanje = rsResult_BHMPIS
