@@ -145,6 +145,7 @@ Partial Module modTorneVo
                         WF(g_LogFile, vbCrLf & "Pred slanje uputnice " & sBrojUputa & vbCrLf)
                         On Error Resume Next
                         sVer = ""
+                        sResponse = ""
                         objHttp.send(JSONData)
                         sVer = objHttp.Status
                         errNumber = Err.Number
@@ -165,6 +166,7 @@ Partial Module modTorneVo
                             WF(g_LogFile, vbCrLf & "Pred upit za uputnicu " & sBrojUputa & vbCrLf)
                             On Error Resume Next
                             sVer = ""
+                            sResponse = ""
                             objHttp.send("")
                             sVer = objHttp.Status
                             errNumber = Err.Number
@@ -190,7 +192,10 @@ Partial Module modTorneVo
                     End If ' sJSONData <> ""
 
                 End If 'rsA.RecordCount > 0
-
+            Else
+                WF(g_LogFile, errNumber & " - " & errDescription & vbCrLf & sSQL)
+                sIIDPARun = ""
+                sIIDPAHPRun = ""
             End If 'errNumber = 0
 
             dIzmena = Now
@@ -219,6 +224,9 @@ Partial Module modTorneVo
                     On Error GoTo 0
                 End If
             End If 'sIIDPARun <> "" 
+            If rsA.State = ObjectStateEnum.adStateOpen Then
+                rsA.Close()
+            End If
             rsERezultat.MoveNext()
             System.Threading.Thread.Sleep(200)
         Loop
