@@ -272,6 +272,7 @@ Partial Module modTorneVo
             s = s & "}"
 
             rs2.Close()
+            rs.Close()
         End If
 
         NapraviResultJSON = s
