@@ -132,6 +132,7 @@ Partial Module modTorneVo
         ' Handles the comma left after the last entry.
         sPomocni = zrRTrim(sPomocni, ",", ";", False)
 
+        rs.Close()
         rs = Nothing
 
         DodajParametarsku = sPomocni
@@ -287,6 +288,7 @@ Partial Module modTorneVo
         ' When a language is in effect, the placeholder texts come from LangRec and no longer from
         ' the globals.
         If sLang <> "" Or g_DefLang <> "" Then
+            If sLang = "" Then sLang = g_DefLang
             sTekstZaNeizmerenParametar = "" & zrGetFieldValue("LangRec", "LangRec", "Lang='" & Replace(sLang, "'", "''") & "' AND Rec='TekstZaNeizmerenParametar' AND Namena='OpstiParametar'", conn, SQLServer, "")
             sTekstZaNeverifikovanParametar = "" & zrGetFieldValue("LangRec", "LangRec", "Lang='" & Replace(sLang, "'", "''") & "' AND Rec='TekstZaNeverifikovanParametar' AND Namena='OpstiParametar'", conn, SQLServer, "")
         End If
