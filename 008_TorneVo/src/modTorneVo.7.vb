@@ -27,7 +27,7 @@ Partial Module modTorneVo
             ' with the same decimals as the result.
             sNumFormatHP = OdrediNumFormatHemPar(sHemPar, dVrednostZaFormat, sNumFormat)
         ElseIf (dDonjaVrednostN <> 0) Or (dGornjaVrednostN <> 0) Then
-            dVrednostZaFormat = (dGornjaVrednostN - dDonjaVrednostN) / 2
+            dVrednostZaFormat = (dGornjaVrednostN + dDonjaVrednostN) / 2
             sNumFormatHP = OdrediNumFormatHemPar(sHemPar, dVrednostZaFormat, sNumFormat)
         End If
 
@@ -272,7 +272,7 @@ Partial Module modTorneVo
             reqFTP.Method = System.Net.WebRequestMethods.Ftp.UploadFile
             reqFTP.Credentials = New System.Net.NetworkCredential(ftpusername, ftppassword)
             ' The whole file is read into memory so ContentLength can be set before sending. Any
-            ' failure here is discarded silently.
+            ' failure here is passed on to the caller.
             Dim fileContents As Byte() = System.IO.File.ReadAllBytes(filetoupload)
 
             reqFTP.ContentLength = fileContents.Length
@@ -282,13 +282,14 @@ Partial Module modTorneVo
                 stream.Close()
             End Using
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Private Sub FTPDownloadFile(ByVal downloadpath As String, ByVal ftpuri As String, ByVal ftpusername As String, ByVal ftppassword As String)
         Dim request As New System.Net.WebClient()
         request.Credentials = New System.Net.NetworkCredential(ftpusername, ftppassword)
-        ' Download errors are outside the Try and reach the caller. Only failures while writing
-        ' the local file are swallowed, and File.Create overwrites an existing file.
+        ' Download errors are outside the Try and reach the caller. Failures while writing
+        ' the local file are passed on too, and File.Create overwrites an existing file.
         Dim filedata As Byte() = request.DownloadData(ftpuri)
         Try
             Dim filestream As IO.FileStream = System.IO.File.Create(downloadpath)
@@ -297,6 +298,7 @@ Partial Module modTorneVo
             filestream.Close()
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -381,7 +383,7 @@ Partial Module modTorneVo
         If segRek Then
             i = 1
             iE = 0
-            e = [iF] + 1
+            e = [iF]
 
             Do While (i > 0) And (e <= lLenSegFrom)
                 If Mid(segFrom, e, lLenBegin) = segBegin Then
