@@ -394,7 +394,7 @@ nRepeat:
                     On Error Resume Next
                     ' Append errors are swallowed, so a duplicate or rejected field is skipped
                     ' without notice.
-                    rsTmp.Fields.Append(sfName, sfType, slType, rsSource.Fields(i).Attributes + FieldAttributeEnum.adFldMayBeNull + FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
+                    rsTmp.Fields.Append(sfName, sfType, slType, rsSource.Fields(i).Attributes Or FieldAttributeEnum.adFldMayBeNull Or FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
                     On Error GoTo 0
                 ElseIf (rsSource.Fields(i).Attributes \ 8192) Mod 2 = 1 Then
                     On Error Resume Next
@@ -402,7 +402,7 @@ nRepeat:
                     On Error GoTo 0
                 Else
                     On Error Resume Next
-                    rsTmp.Fields.Append(sfName, sfType, slType, rsSource.Fields(i).Attributes + FieldAttributeEnum.adFldUpdatable + FieldAttributeEnum.adFldMayBeNull + FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
+                    rsTmp.Fields.Append(sfName, sfType, slType, rsSource.Fields(i).Attributes Or FieldAttributeEnum.adFldUpdatable Or FieldAttributeEnum.adFldMayBeNull Or FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
                     On Error GoTo 0
                 End If
 
@@ -477,6 +477,7 @@ nRepeatAll:
             End While
             cConn = conn
             icntRepeatOpenConn = 0
+            icnt = 0
         End If
 
         rsNextKeyUpdate = New ADODB.Recordset
@@ -518,7 +519,7 @@ nRepeat:
             rsNextKey.Close()
             Err.Clear()
             icnt = icnt + 1
-            ' After 100 consecutive failures to open the key row, the connection is rebuilt and
+            ' After 100 failed attempts, the connection is rebuilt and
             ' everything restarts.
             If icnt <= 100 Then
                 GoTo nRepeat
@@ -528,8 +529,6 @@ nRepeat:
             End If
         End If
 
-        icnt = 0
-
         '   2. UPDATE vrednost za kljuc
 
         If rsNextKey.BOF Or rsNextKey.EOF Then
@@ -538,8 +537,6 @@ nRepeat:
             rsNextKey.Fields("Vrednost").Value = 0
             rsNextKey.Update()
         End If
-
-        icnt = 0
 
         If Err.Number Then
             WF(g_LogFile, Err.Description)
@@ -581,6 +578,21 @@ nRepeat:
         '   3. IZDVOJI vrednost za kljuc
 
         rsNextKeyUpdate.Open("SELECT Tabela,Vrednost FROM " & Path & " WHERE Tabela='" & Replace(Table, "'", "''") & "'")
+        If Err.Number Then
+            WF(g_LogFile, Err.Description)
+            WF(g_LogFile, rsNextKeyUpdate.Source)
+            rsNextKey.CancelUpdate()
+            rsNextKey.Close()
+            Thread.Sleep(zrRnd(1, 5))
+            Err.Clear()
+            icnt = icnt + 1
+            If icnt <= 100 Then
+                GoTo nRepeat
+            Else
+                icntRepeatOpenConn = 1
+                GoTo nRepeatAll
+            End If
+        End If
         If rsNextKeyUpdate.BOF Or rsNextKeyUpdate.EOF Then
             rsNextKeyUpdate.AddNew()
             rsNextKeyUpdate.Fields("Tabela").Value = Table
