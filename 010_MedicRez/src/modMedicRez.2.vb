@@ -20,7 +20,7 @@ Partial Module modMedicRez
         bRez = False
 
         ' Proveri da li je JMBG dobre dužine i da li su svi karakteri cifre
-        If Len(strBroj) = 13 And IsNumeric(strBroj) And InStr(1, strBroj, ".") = 0 Then
+        If Len(strBroj) = 13 And IsNumeric(strBroj) And InStr(1, strBroj, ".") = 0 And strBroj Like "#############" Then
 
             ' When digits 8 and 9 are "66", the number is accepted without the checksum.
             If Mid(strBroj, 8, 2) = "66" Then
@@ -506,6 +506,10 @@ NextSeparation:
 
                 On Error Resume Next
                 sTextFile = objSrRd.ReadToEnd()
+                If Err.Number <> 0 Then
+                    objSrRd.Close()
+                    Exit Sub
+                End If
                 On Error GoTo 0
 
                 objSrRd.Close()
@@ -527,7 +531,7 @@ NextSeparation:
             objSrWrt.Write(sText)
             On Error GoTo 0
 
-            objSrWrt.Close()
+            If objSrWrt IsNot Nothing Then objSrWrt.Close()
             objSrWrt = Nothing
         End If
     End Sub
@@ -542,7 +546,8 @@ NextSeparation:
         ' Created: 13.10.2008.
         ' *****************************************************************************
 
-        GetSysTime = Replace(Replace(Replace(Replace(Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "." & Date.Now.Millisecond, "-", ""), ":", ""), ".", ""), " ", "")
+        Dim dNow As Date = Date.Now
+        GetSysTime = Replace(Replace(Replace(Replace(Format(dNow, "yyyy-MM-dd HH:mm:ss") & "." & dNow.Millisecond, "-", ""), ":", ""), ".", ""), " ", "")
 
     End Function
 
