@@ -87,6 +87,7 @@ Partial Module modMedicRez
 		g_SQL = g_SELECT & " WHERE " & g_WHERE & " ORDER BY " & g_ORDERBY
         sSQL = g_SQL
 
+        ProtokolPrijema.Close()
         ProtokolPrijema = New ADODB.Recordset
         ProtokolPrijema.CursorLocation = ADODB.CursorLocationEnum.adUseClient
         ProtokolPrijema.LockType = ADODB.LockTypeEnum.adLockOptimistic
@@ -173,6 +174,7 @@ Partial Module modMedicRez
             WF(g_LogFile, Now & " Greška pri dohvatanju kandidata za slanje: " & lErrorNumber & vbNewLine & sErrorMsg)
 		End If
 		
+		If Not ProtokolPrijema1 Is Nothing Then ProtokolPrijema1.Close()
 		DajKandidateZaESlanje = ProtokolPrijema
 		' Reset on every path, including failure.
 		g_lRadi = 0
