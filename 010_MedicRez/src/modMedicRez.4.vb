@@ -216,8 +216,12 @@ Partial Module modMedicRez
                                 StringToFile(g_XMLLogFolder & "\" & sFileName, sResults, False)
                             End If
                             StringToFile(sFileResults, sResults, False)
+                        Else
+                            sIIDs = ""
+                            sIIDsAP = ""
                         End If
                     End If
+                    rs.Close()
 
                     dtED = Now()
                     If sIIDs <> "" Then
