@@ -385,7 +385,7 @@ Kraj:
                     On Error Resume Next
                     ' Append errors are swallowed, for example a name already present in rsDest,
                     ' and the loop goes on with the next field.
-                    RsTemp.Fields.Append(sField, lTyp, lSiz, rsSource.Fields(i).Attributes + ADODB.FieldAttributeEnum.adFldMayBeNull + ADODB.FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
+                    RsTemp.Fields.Append(sField, lTyp, lSiz, rsSource.Fields(i).Attributes Or ADODB.FieldAttributeEnum.adFldMayBeNull Or ADODB.FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
                     On Error GoTo 0
                 ElseIf rsSource.Fields(i).Attributes \ 8192 Mod 2 = 1 Then
                     On Error Resume Next
@@ -393,7 +393,7 @@ Kraj:
                     On Error GoTo 0
                 Else
                     On Error Resume Next
-                    RsTemp.Fields.Append(sField, lTyp, lSiz, rsSource.Fields(i).Attributes + ADODB.FieldAttributeEnum.adFldUpdatable + ADODB.FieldAttributeEnum.adFldMayBeNull + ADODB.FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
+                    RsTemp.Fields.Append(sField, lTyp, lSiz, rsSource.Fields(i).Attributes Or ADODB.FieldAttributeEnum.adFldUpdatable Or ADODB.FieldAttributeEnum.adFldMayBeNull Or ADODB.FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
                     On Error GoTo 0
                 End If
             End If
@@ -509,9 +509,8 @@ again:
         End With
         On Error Resume Next
 
+        iErr = 0
         While True
-
-            iErr = 0
 
             rs.Open("SELECT Tabela,Vrednost FROM " & Path & " WHERE Tabela='" & Replace(Table, "'", "''") & "'")
             If Err.Number Then
@@ -528,7 +527,6 @@ again:
                     GoTo again
                 End If
             End If
-            iErr = 0
 
             ' A table with no row in the keys table gets one with Vrednost 0, so its first key is
             ' 1.
@@ -539,7 +537,6 @@ again:
                 rs.Update()
             End If
 
-            iErr = 0
             If Err.Number Then
                 WF(g_LogFile, Err.Description)
                 WF(g_LogFile, "UPDATE")
