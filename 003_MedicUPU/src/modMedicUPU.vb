@@ -710,7 +710,6 @@ Izlaz:
                                 ' Analiza; "12" in the INI never matches "0012". Case is ignored.
                                 If InStr(1, g_AnalizeHitno, "," & .Fields("Analiza").Value & ",", CompareMethod.Text) > 0 Then
                                     sSQL = "UPDATE EUput SET Prioritet='4' WHERE IID=" & rsRez.Fields("IID").Value
-                                    conn.Execute(sSQL)
                                     On Error Resume Next
                                     conn.Execute(sSQL)
                                     iPom = Err.Number
@@ -724,7 +723,6 @@ Izlaz:
                                 End If
                                 If InStr(1, g_AnalizePrint, "," & .Fields("Analiza").Value & ",", CompareMethod.Text) > 0 Then
                                     sSQL = "UPDATE EUput SET NacinSlanjaRez='P' WHERE IID=" & rsRez.Fields("IID").Value
-                                    conn.Execute(sSQL)
                                     On Error Resume Next
                                     conn.Execute(sSQL)
                                     iPom = Err.Number
