@@ -1203,7 +1203,7 @@ Pokusaj:
         strBroj = Trim(strBroj)
 
         CheckMod11JMBG = False
-        If Len(strBroj) = 13 And IsNumeric(strBroj) And InStr(1, strBroj, ".") = 0 Then
+        If Len(strBroj) = 13 And IsNumeric(strBroj) And InStr(1, strBroj, ".") = 0 And strBroj Like "#############" Then
             'JMBG ima 13 karaktera i ceo broj
             If Mid(strBroj, 8, 2) = "66" Then
                 CheckMod11JMBG = True

@@ -28,7 +28,7 @@ Module modRFZO
     Public g_TimerCheckCount As Long
     Public g_rsIDOsnovaOsnov As ADODB.Recordset
     Public Function CheckMod11JMBG(strBroj As String) As Boolean
-        If Len(strBroj) = 13 And IsNumeric(strBroj) And InStr(1, strBroj, ".") = 0 Then
+        If Len(strBroj) = 13 And IsNumeric(strBroj) And InStr(1, strBroj, ".") = 0 And strBroj Like "#############" Then
             Dim lOstatak As Integer, lIdx As Integer
             lOstatak = 0
             For lIdx = 1 To 6

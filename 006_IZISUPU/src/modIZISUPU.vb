@@ -563,7 +563,7 @@ PonovoOtvori:
 
         CheckMod11JMBG = False
         If Len(strBroj) = 13 And IsNumeric(strBroj) And _
-                        InStr(1, strBroj, ".") = 0 Then
+                        InStr(1, strBroj, ".") = 0 And strBroj Like "#############" Then
             ' Numbers with 66 in positions 8–9 are accepted without the checksum.
             If Mid(strBroj, 8, 2) = "66" Then
                 CheckMod11JMBG = True

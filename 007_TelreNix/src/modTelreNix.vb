@@ -467,7 +467,7 @@ Zavrsi:
         ' 7  6  5  4  3  2  7  6  5  4  3  2  (za prvite 12 cifri)
         ' Kontrolen broj = 11 - (suma Mod 11); ako e 11 kontrolnata cifra e 0, ako e 10 JMBG e greska
 
-        If Len(strBroj) = 13 And IsNumeric(strBroj) And InStr(1, strBroj, ".") = 0 Then
+        If Len(strBroj) = 13 And IsNumeric(strBroj) And InStr(1, strBroj, ".") = 0 And strBroj Like "#############" Then
             ' Numbers with 66 in positions 8 and 9 are accepted without the checksum.
             If Mid(strBroj, 8, 2) = "66" Then
                 CheckMod11JMBG = True
