@@ -1606,7 +1606,8 @@ Pokusaj:
     ''' </summary>
     Public Function GetSysTime() As String
         '//Primer: 2008-10-02 15:36:25.255
-        GetSysTime = Replace(Replace(Replace(Replace(CStr(Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss")) & "." & CStr(DateTime.Now.Millisecond), "-", ""), ":", ""), ".", ""), " ", "")
+        Dim dNow As Date = DateTime.Now
+        GetSysTime = Replace(Replace(Replace(Replace(CStr(Format(dNow, "yyyy-MM-dd HH:mm:ss")) & "." & CStr(dNow.Millisecond), "-", ""), ":", ""), ".", ""), " ", "")
     End Function
 
     ''' <summary>

@@ -893,7 +893,8 @@ PonovoOtvori:
     ''' The length varies from 15 to 17 characters.
     ''' </summary>
     Function GetSysTime() As String
-        GetSysTime = Replace(Replace(Replace(Replace(Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "." & Date.Now.Millisecond, "-", ""), ":", ""), ".", ""), " ", "")
+        Dim dNow As Date = Date.Now
+        GetSysTime = Replace(Replace(Replace(Replace(Format(dNow, "yyyy-MM-dd HH:mm:ss") & "." & dNow.Millisecond, "-", ""), ":", ""), ".", ""), " ", "")
     End Function
     ''' <summary>
     ''' Reads or sets a name/value pair stored in sDesc as &lt;::name:=:value::&gt;. Setting an

@@ -330,7 +330,8 @@ Partial Module modTelreNix
         Dim s As String
         ' Milliseconds are appended without padding, so 7 ms adds one digit and 123 ms adds three;
         ' the result is 15 to 17 digits long.
-        s = Replace(Replace(Replace(Replace(Format(System.DateTime.Now, "yyyy-MM-dd HH:mm:ss") & "." & System.DateTime.Now.Millisecond, "-", ""), ":", ""), ".", ""), " ", "")
+        Dim dNow As Date = System.DateTime.Now
+        s = Replace(Replace(Replace(Replace(Format(dNow, "yyyy-MM-dd HH:mm:ss") & "." & dNow.Millisecond, "-", ""), ":", ""), ".", ""), " ", "")
         GetSysTime = s
     End Function
 
