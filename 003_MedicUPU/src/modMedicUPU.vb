@@ -1738,7 +1738,7 @@ Pokusaj:
             Dim lLevaZagrada As Long
             Dim lPosL As Long
 
-            lPosL = p1 + 1
+            lPosL = p1
 
             lLevaZagrada = 1
             p2 = 0

@@ -963,7 +963,7 @@ PonovoOtvori:
         If segRek = True Then
             cPos = 1
             p2 = 0
-            o = p + 1
+            o = p
             ' cPos is reused here as the nesting depth, starting at 1 for the opening marker
             ' already found.
             Do While cPos > 0 And o <= l
