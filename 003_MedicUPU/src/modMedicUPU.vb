@@ -944,7 +944,7 @@ Izlaz:
                 ' silently, so that field is then missing from the copy.
                 If rsSource.Fields(i).Attributes \ 4 Mod 2 = 1 Then
                     On Error Resume Next
-                    rs.Fields.Append(sPrefFName, pType, ipdz, rsSource.Fields(i).Attributes + ADODB.FieldAttributeEnum.adFldMayBeNull + ADODB.FieldAttributeEnum.adFldIsNullable)
+                    rs.Fields.Append(sPrefFName, pType, ipdz, rsSource.Fields(i).Attributes Or ADODB.FieldAttributeEnum.adFldMayBeNull Or ADODB.FieldAttributeEnum.adFldIsNullable)
                     On Error GoTo 0
                 ElseIf rsSource.Fields(i).Attributes \ 8192 Mod 2 = 1 Then
                     On Error Resume Next
@@ -952,7 +952,7 @@ Izlaz:
                     On Error GoTo 0
                 Else
                     On Error Resume Next
-                    rs.Fields.Append(sPrefFName, pType, ipdz, rsSource.Fields(i).Attributes + ADODB.FieldAttributeEnum.adFldIsNullable + ADODB.FieldAttributeEnum.adFldUpdatable + ADODB.FieldAttributeEnum.adFldMayBeNull)
+                    rs.Fields.Append(sPrefFName, pType, ipdz, rsSource.Fields(i).Attributes Or ADODB.FieldAttributeEnum.adFldIsNullable Or ADODB.FieldAttributeEnum.adFldUpdatable Or ADODB.FieldAttributeEnum.adFldMayBeNull)
 
                     On Error GoTo 0
                 End If

@@ -354,7 +354,7 @@ Module modIZISUPU
                 If rsSource.Fields(i).Attributes \ 4 Mod 2 = 1 Then
                     On Error Resume Next
                     rs.Fields.Append(sFld, Tip, Vel, _
-                        rsSource.Fields(i).Attributes + FieldAttributeEnum.adFldMayBeNull + FieldAttributeEnum.adFldIsNullable)
+                        rsSource.Fields(i).Attributes Or FieldAttributeEnum.adFldMayBeNull Or FieldAttributeEnum.adFldIsNullable)
 
                     On Error GoTo 0
 
@@ -367,7 +367,7 @@ Module modIZISUPU
                 Else
 
                     On Error Resume Next
-                    rs.Fields.Append(sFld, Tip, Vel, rsSource.Fields(i).Attributes + FieldAttributeEnum.adFldUpdatable + FieldAttributeEnum.adFldMayBeNull + FieldAttributeEnum.adFldIsNullable)
+                    rs.Fields.Append(sFld, Tip, Vel, rsSource.Fields(i).Attributes Or FieldAttributeEnum.adFldUpdatable Or FieldAttributeEnum.adFldMayBeNull Or FieldAttributeEnum.adFldIsNullable)
                     On Error GoTo 0
 
                 End If

@@ -253,7 +253,7 @@ Zavrsi:
                     ' Append errors are swallowed, so a field that cannot be appended, such as a
                     ' duplicate name, is silently left out.
                     On Error Resume Next
-                    rs.Fields.Append(s, DT, SZ, rsSource.Fields.Item(lp).Attributes + ADODB.FieldAttributeEnum.adFldMayBeNull + ADODB.FieldAttributeEnum.adFldIsNullable)
+                    rs.Fields.Append(s, DT, SZ, rsSource.Fields.Item(lp).Attributes Or ADODB.FieldAttributeEnum.adFldMayBeNull Or ADODB.FieldAttributeEnum.adFldIsNullable)
                     On Error GoTo 0
                 Else
                     If rsSource.Fields.Item(lp).Attributes \ 8192 Mod 2 = 1 Then
@@ -262,7 +262,7 @@ Zavrsi:
                         On Error GoTo 0
                     Else
                         On Error Resume Next
-                        rs.Fields.Append(s, DT, SZ, rsSource.Fields.Item(lp).Attributes + ADODB.FieldAttributeEnum.adFldUpdatable + ADODB.FieldAttributeEnum.adFldMayBeNull + ADODB.FieldAttributeEnum.adFldIsNullable)
+                        rs.Fields.Append(s, DT, SZ, rsSource.Fields.Item(lp).Attributes Or ADODB.FieldAttributeEnum.adFldUpdatable Or ADODB.FieldAttributeEnum.adFldMayBeNull Or ADODB.FieldAttributeEnum.adFldIsNullable)
                         On Error GoTo 0
                     End If
 
