@@ -158,6 +158,7 @@ Partial Module modMedicRez
         Dim sTekstZaNeverifikovanParametar As String = g_TekstZaNeverifikovanParametar
 
         If sLang <> "" Or g_DefLang <> "" Then
+            If sLang = "" Then sLang = g_DefLang
             sTekstZaNeizmerenParametar = "" & zrGetFieldValue("LangRec", "LangRec", "Lang='" & Replace(sLang, "'", "''") & "' AND Rec='TekstZaNeizmerenParametar' AND Namena='OpstiParametar'", conn, SQLServer, "")
             sTekstZaNeverifikovanParametar = "" & zrGetFieldValue("LangRec", "LangRec", "Lang='" & Replace(sLang, "'", "''") & "' AND Rec='TekstZaNeverifikovanParametar' AND Namena='OpstiParametar'", conn, SQLServer, "")
         End If
@@ -258,7 +259,7 @@ Partial Module modMedicRez
         If bIzmeren Then
             sNumFormatHP = OdrediNumFormatHemPar(sHemPar, dVrednostN, sNumFormat)
         ElseIf (dDonjaVrednostN <> 0) Or (dGornjaVrednostN <> 0) Then
-            sNumFormatHP = OdrediNumFormatHemPar(sHemPar, (dGornjaVrednostN - dDonjaVrednostN) / 2, sNumFormat)
+            sNumFormatHP = OdrediNumFormatHemPar(sHemPar, (dGornjaVrednostN + dDonjaVrednostN) / 2, sNumFormat)
         End If
 
         Dim sZameniTackaZarez As String = sZTZ
