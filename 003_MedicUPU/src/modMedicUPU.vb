@@ -1579,6 +1579,10 @@ Pokusaj:
                 sr = New IO.StreamReader(sFilePath)
                 On Error Resume Next
                 sPom = sr.ReadToEnd()
+                If Err.Number <> 0 Then
+                    sr.Close()
+                    Exit Sub
+                End If
                 On Error GoTo 0
                 sr.Close()
                 sr = Nothing

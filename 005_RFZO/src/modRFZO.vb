@@ -210,6 +210,10 @@ Module modRFZO
             sStreamReader = New StreamReader(sFilePath)
             On Error Resume Next
             sOriginal = sStreamReader.ReadToEnd()
+            If Err.Number <> 0 Then
+                sStreamReader.Close()
+                Exit Sub
+            End If
             On Error GoTo 0
             sStreamReader.Close()
             sStreamReader = Nothing

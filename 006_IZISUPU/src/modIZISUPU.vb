@@ -871,6 +871,10 @@ PonovoOtvori:
                 fr = New System.IO.StreamReader(sFilePath)
                 On Error Resume Next
                 tmpTxt = fr.ReadToEnd
+                If Err.Number <> 0 Then
+                    fr.Close()
+                    Exit Sub
+                End If
                 On Error GoTo 0
                 fr.Close()
                 fr = Nothing

@@ -304,8 +304,12 @@ Partial Module modTelreNix
         If System.IO.File.Exists(sFilePath) Then
             fr = New StreamReader(sFilePath)
             On Error Resume Next
-            ' If the read fails, sReadText stays empty and the rewrite keeps only the new entry.
+            ' If the read fails, the entry is dropped and the file is left as it is.
             sReadText = fr.ReadToEnd
+            If Err.Number <> 0 Then
+                fr.Close()
+                Exit Sub
+            End If
             On Error GoTo 0
             fr.Close()
             fr = Nothing

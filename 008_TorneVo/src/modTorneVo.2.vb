@@ -379,6 +379,10 @@ Partial Module modTorneVo
             If System.IO.File.Exists(sFilePath) Then
                 objStreamGetText = New System.IO.StreamReader(sFilePath)
                 strText = objStreamGetText.ReadToEnd
+                If Err.Number <> 0 Then
+                    objStreamGetText.Close()
+                    Exit Sub
+                End If
                 objStreamGetText.Close()
                 objStreamGetText = Nothing
             Else
