@@ -1053,8 +1053,8 @@ Izlaz:
             rs.ActiveConnection = cConn
 
             On Error Resume Next
-UradiOpet:
             iRC = 0
+UradiOpet:
 
             rs0.Open("SELECT Tabela,Vrednost FROM " & Path & " WHERE Tabela='" & Table & "'")
 
@@ -1074,8 +1074,6 @@ UradiOpet:
                 End If
             End If
 
-            iRC = 0
-
             'UPDATE
             If rs0.BOF Or rs0.EOF Then
                 rs0.AddNew()
@@ -1084,7 +1082,6 @@ UradiOpet:
                 rs0.Update()
             End If
 
-            iRC = 0
             If Err.Number Then
                 WF(g_LogFile, Err.Description)
                 WF(g_LogFile, "UPDATE")
@@ -1128,6 +1125,23 @@ UradiOpet:
             'CITANJE1
 
             rs.Open("SELECT Tabela,Vrednost FROM " & Path & " WHERE Tabela='" & Table & "'")
+
+            If Err.Number Then
+                WF(g_LogFile, Err.Description)
+                WF(g_LogFile, rs.Source)
+                rs0.CancelUpdate()
+                rs0.Close()
+                Threading.Thread.Sleep(zrRnd(1, 5))
+                Err.Clear()
+
+                iRC = iRC + 1
+                If iRC <= 100 Then
+                    GoTo UradiOpet
+                Else
+                    iRC = 1
+                    GoTo Pokusaj
+                End If
+            End If
 
             If rs.BOF Or rs.EOF Then
                 rs.AddNew()

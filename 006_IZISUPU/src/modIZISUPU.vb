@@ -452,8 +452,8 @@ Ponovo:
             .ActiveConnection = cConn
         End With
         On Error Resume Next
-PonovoOtvori:
         lCnt = 0
+PonovoOtvori:
         rsLock.Open("SELECT Tabela,Vrednost FROM " & Path & " WHERE Tabela='" & Replace(Table, "'", "''") & "'")
         ' Each failure is logged, the recordset is closed, and the open is retried after a random
         ' pause of 1 to 5 ms.
@@ -468,14 +468,12 @@ PonovoOtvori:
             lCnt = 1
             GoTo Ponovo
         End If
-        lCnt = 0
         If rsLock.BOF Or rsLock.EOF Then
             rsLock.AddNew()
             rsLock.Fields("Tabela").Value = Table
             rsLock.Fields("Vrednost").Value = 0
             rsLock.Update()
         End If
-        lCnt = 0
         If Err.Number Then
             WF(g_LogFile, Err.Description)
             WF(g_LogFile, "UPDATE")
@@ -505,6 +503,18 @@ PonovoOtvori:
             GoTo Ponovo
         End If
         rsKey.Open("SELECT Tabela,Vrednost FROM " & Path & " WHERE Tabela='" & Replace(Table, "'", "''") & "'")
+        If Err.Number Then
+            WF(g_LogFile, Err.Description)
+            WF(g_LogFile, rsKey.Source)
+            rsLock.CancelUpdate()
+            rsLock.Close()
+            System.Threading.Thread.Sleep(CInt(zrRnd(1, 5)))
+            Err.Clear()
+            lCnt = lCnt + 1
+            If lCnt <= 100 Then GoTo PonovoOtvori
+            lCnt = 1
+            GoTo Ponovo
+        End If
         If rsKey.BOF Or rsKey.EOF Then
             rsKey.AddNew()
             rsKey.Fields("Tabela").Value = Table

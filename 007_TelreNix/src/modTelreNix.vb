@@ -369,7 +369,6 @@ Zavrsi:
                 GoTo 1
             End If
 
-            br = 0
             If rs2.BOF Or rs2.EOF Then
                 rs2.AddNew()
                 rs2.Fields.Item("Tabela").Value = Table
@@ -377,7 +376,6 @@ Zavrsi:
                 rs2.Update()
             End If
 
-            br = 0
             ' Err is not cleared after the insert above, so this check also catches a failed
             ' AddNew or Update of a missing counter row.
             If Err.Number <> 0 Then
@@ -410,6 +408,18 @@ Zavrsi:
             End If
 
             rs1.Open("SELECT Tabela,Vrednost FROM " & Path & " WHERE Tabela='" & Replace(Table, "'", "''") & "'")
+            If Err.Number <> 0 Then
+                WF(g_LogFile, Err.Description)
+                WF(g_LogFile, CStr(rs1.Source))
+                rs2.CancelUpdate()
+                rs2.Close()
+                Thread.Sleep(CInt(zrRnd(1, 5, Moduo:=0)))
+                Err.Clear()
+                br = br + 1
+                If br <= 100 Then GoTo 2
+                br = 1
+                GoTo 1
+            End If
             If rs1.BOF Or rs1.EOF Then
                 rs1.AddNew()
                 rs1.Fields.Item("Tabela").Value = Table
@@ -422,8 +432,8 @@ Zavrsi:
             dbGetKey = dbGetKey + 1
             rs2.Fields.Item("Vrednost").Value = dbGetKey
             rs2.Update()
-            ' Err is not cleared between steps, so this check also catches failures from opening
-            ' or inserting through rs1.
+            ' Err is not cleared between steps, so this check also catches failures from inserting
+            ' through rs1.
             If Err.Number <> 0 Then
                 WF(g_LogFile, Err.Description)
                 WF(g_LogFile, "UPDATE 2")
