@@ -9,6 +9,7 @@ Public Class MEDICUPU
 
     Private mvTimer As New System.Timers.Timer
     Private mvTimerCheck As New System.Timers.Timer
+    Private mvJobRunning As Boolean = False
 Public Sub New()
         MyBase.New()
 
@@ -125,7 +126,12 @@ Public Sub New()
 
             WF(g_LogFile, "Pred odlazak u ObradumvTimera")
 
-            ObradamvTimera(pSender, pArgs, mvTimer)
+            mvJobRunning = True
+            Try
+                ObradamvTimera(pSender, pArgs, mvTimer)
+            Finally
+                mvJobRunning = False
+            End Try
 
             WF(g_LogFile, "Po zavrsetku ObrademvTimera")
             ' If ObradamvTimera throws, these lines are skipped and the job timer stays stopped
@@ -140,7 +146,7 @@ Public Sub New()
     Private Sub mvTimerCheck_Elapsed(ByVal pSender As Object, ByVal pArgs As System.Timers.ElapsedEventArgs)
 
         ' This counts watchdog ticks. For example, with an interval of 60000 ms and a count of 10,
-        ' the job timer is force-restarted about every 10 minutes, whether or not it is stuck.
+        ' the job timer is force-restarted about every 10 minutes unless the job is still running.
         g_lRadi += 1
         If g_lRadi >= g_TimerCheckCount Then
 
@@ -149,14 +155,16 @@ Public Sub New()
 
             On Error Resume Next
 
-            bInTimer = False
+            If Not mvJobRunning Then
+                bInTimer = False
 
-            mvTimer.Interval = 0
-            mvTimer.Enabled = False
+                mvTimer.Interval = 0
+                mvTimer.Enabled = False
 
-            mvTimer.Interval = g_TimerInterval
-            mvTimer.Enabled = True
-            mvTimer.Start()
+                mvTimer.Interval = g_TimerInterval
+                mvTimer.Enabled = True
+                mvTimer.Start()
+            End If
 
             On Error GoTo 0
         End If

@@ -15,6 +15,7 @@ Public Class RFZOServis
     ''' The watchdog timer has the default 100 ms interval until OnStart sets g_TimerCheckInterval.
     ''' </summary>
     Private mvTimerCheck As Timers.Timer = New Timers.Timer
+    Private mvJobRunning As Boolean = False
     ''' <summary>
     ''' Both handlers are attached before any timer is enabled, and Pocetak runs while both timers
     ''' are still off. No tick can therefore fire before Pocetak returns.
@@ -75,7 +76,12 @@ Public Class RFZOServis
 
         ' mvTimer is passed in so the processing routine can act on the same timer this handler
         ' restarts below.
-        Call ObradamvTimeraHTTP(pSender, pArgs, mvTimer)
+        mvJobRunning = True
+        Try
+            Call ObradamvTimeraHTTP(pSender, pArgs, mvTimer)
+        Finally
+            mvJobRunning = False
+        End Try
         ' The next delay is kept between 200 and 1000 ms. For example, 50 becomes 200, 5000
         ' becomes 1000, and 600 is left as is. The clamped value is stored back into
         ' dSleepInterval, so the watchdog restart also uses it.
@@ -109,20 +115,22 @@ Public Class RFZOServis
             ' error.
             On Error Resume Next
 
-            ' Clearing the flag lets the next mvTimer tick process again, even if an earlier call
-            ' to ObradamvTimeraHTTP has not returned.
-            bInTimer = False
+            ' Clearing the flag lets the next mvTimer tick process again; while a call to
+            ' ObradamvTimeraHTTP is still running, nothing is restarted.
+            If Not mvJobRunning Then
+                bInTimer = False
 
-            ' Stopping before setting Interval and starting again makes the next tick come a full
-            ' dSleepInterval later, not at a leftover count.
-            mvTimer.Enabled = False
-            mvTimer.Stop()
+                ' Stopping before setting Interval and starting again makes the next tick come a
+                ' full dSleepInterval later, not at a leftover count.
+                mvTimer.Enabled = False
+                mvTimer.Stop()
 
-            ' This reuses whatever dSleepInterval holds now. mvTimer_Elapsed writes the clamped
-            ' 200 to 1000 value back into it.
-            mvTimer.Interval = dSleepInterval
-            mvTimer.Enabled = True
-            mvTimer.Start()
+                ' This reuses whatever dSleepInterval holds now. mvTimer_Elapsed writes the
+                ' clamped 200 to 1000 value back into it.
+                mvTimer.Interval = dSleepInterval
+                mvTimer.Enabled = True
+                mvTimer.Start()
+            End If
 
 
             On Error GoTo 0

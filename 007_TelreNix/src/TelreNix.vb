@@ -392,6 +392,7 @@ Public Class TelreNix
 
     Private mvTimer As New Timers.Timer
     Private mvTimerCheck As New Timers.Timer
+    Private mvJobRunning As Boolean = False
 
     Private components As System.ComponentModel.IContainer
 
@@ -481,7 +482,12 @@ Public Class TelreNix
             Exit Sub
         End If
 
-        ObradamvTimera(pSender, pArgs, mvTimer)
+        mvJobRunning = True
+        Try
+            ObradamvTimera(pSender, pArgs, mvTimer)
+        Finally
+            mvJobRunning = False
+        End Try
         ' Setting Interval on a running timer resets its countdown, so the next run comes
         ' g_TimerInterval after this one ends.
         mvTimer.Interval = g_TimerInterval
@@ -493,15 +499,17 @@ Public Class TelreNix
 
         g_lRadi = g_lRadi + 1
         ' The job timer is forced back on every g_TimerCheckCount watchdog ticks, e.g. 5 ticks of
-        ' 60000 ms restart it every 5 minutes.
+        ' 60000 ms restart it every 5 minutes, unless the job is still running.
         If g_lRadi >= g_TimerCheckCount Then
             g_lRadi = 0
             ' Errors are ignored here, including those after OnStop has set mvTimer to Nothing.
             On Error Resume Next
-            bInTimer = False
-            mvTimer.Interval = g_TimerInterval
-            mvTimer.Enabled = True
-            mvTimer.Start()
+            If Not mvJobRunning Then
+                bInTimer = False
+                mvTimer.Interval = g_TimerInterval
+                mvTimer.Enabled = True
+                mvTimer.Start()
+            End If
             On Error GoTo 0
         End If
 
