@@ -211,7 +211,7 @@ Partial Module modCode2Code
                             Ch = Ch & ChrW(mapDC(m_MapIndex, m_DestCol, 1))
                         End If
                     Else
-                        If map(m_MapIndex, m_DestCol, 2) >= 0 Then
+                        If map(m_MapIndex, m_DestCol, 1) >= 0 Then
                             Ch = Ch & ChrW(map(m_MapIndex, m_DestCol, 1))
                         End If
                     End If
@@ -550,7 +550,7 @@ Partial Module modCode2Code
                         Ch = Ch & ChrW(mapDC(m_MapIndex, m_DestCol, 1))
                     End If
                 Else
-                    If map(m_MapIndex, m_DestCol, 2) >= 0 Then
+                    If map(m_MapIndex, m_DestCol, 1) >= 0 Then
                         Ch = Ch & ChrW(map(m_MapIndex, m_DestCol, 1))
                     End If
                 End If
@@ -612,7 +612,7 @@ Partial Module modCode2Code
                             Ch = Ch & ChrW(mapDC(m_MapIndex, m_DestCol, 1))
                         End If
                     Else
-                        If map(m_MapIndex, m_DestCol, 2) >= 0 Then
+                        If map(m_MapIndex, m_DestCol, 1) >= 0 Then
                             Ch = Ch & ChrW(map(m_MapIndex, m_DestCol, 1))
                         End If
                     End If
