@@ -81,9 +81,9 @@ Partial Module modCode2Code
                         ch = ChrW(GetAdequateAscii(Chrcode))
                         If m_MapIndex Then
                             If m_blnDC Then
-                                If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then ch = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & ch
+                                If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then ch = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & ch
                             Else
-                                If map(m_MapIndex, m_DestCol, 1) >= 0 Then ch = ChrW(map(m_MapIndex, m_DestCol, 2)) & ch
+                                If map(m_MapIndex, m_DestCol, 2) >= 0 Then ch = ChrW(map(m_MapIndex, m_DestCol, 2)) & ch
                             End If
                         End If
                         iTxtPtr = iTxtPtr + 1
@@ -94,7 +94,7 @@ Partial Module modCode2Code
                 ch = ChrW(GetAdequateAscii(Chrcode))
                 If m_MapIndex Then
                     If m_blnDC Then
-                        If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then ch = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & ch
+                        If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then ch = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & ch
                     Else
                         If map(m_MapIndex, m_DestCol, 2) >= 0 Then ch = ChrW(map(m_MapIndex, m_DestCol, 2)) & ch
                     End If
@@ -268,9 +268,9 @@ Partial Module modCode2Code
                         ch = ChrW(GetAdequateAscii(Chrcode, w))
                         If m_MapIndex Then
                             If m_blnDC Then
-                                If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then ch = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & ch
+                                If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then ch = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & ch
                             Else
-                                If map(m_MapIndex, m_DestCol, 1) >= 0 Then ch = ChrW(map(m_MapIndex, m_DestCol, 2)) & ch
+                                If map(m_MapIndex, m_DestCol, 2) >= 0 Then ch = ChrW(map(m_MapIndex, m_DestCol, 2)) & ch
                             End If
                         End If
                 End Select
@@ -279,7 +279,7 @@ Partial Module modCode2Code
                 ch = ChrW(GetAdequateAscii(Chrcode))
                 If m_MapIndex Then
                     If m_blnDC Then
-                        If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then ch = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & ch
+                        If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then ch = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & ch
                     Else
                         If map(m_MapIndex, m_DestCol, 2) >= 0 Then ch = ChrW(map(m_MapIndex, m_DestCol, 2)) & ch
                     End If

@@ -231,7 +231,7 @@ Module modCode2Code
                 Temp = ChrW(GetAdequateAscii(ch, -1, 0, 0, 0, 0, 0))
                 If m_MapIndex Then
                     If m_blnDC Then
-                        If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then
+                        If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
                             Temp = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & Temp
                         End If
                     Else
@@ -312,7 +312,7 @@ Module modCode2Code
                 Temp = ChrW(GetAdequateAscii(ch, -1, 0, 0, 0, 0, 0))
                 If m_MapIndex Then
                     If m_blnDC Then
-                        If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then
+                        If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
                             Temp = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & Temp
                         End If
                     Else

@@ -175,9 +175,9 @@ Partial Module modCode2Code
 
                         If m_MapIndex <> 0 Then
                             If m_blnDC Then
-                                If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then str = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & str
+                                If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then str = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & str
                             Else
-                                If map(m_MapIndex, m_DestCol, 1) >= 0 Then str = ChrW(map(m_MapIndex, m_DestCol, 2)) & str
+                                If map(m_MapIndex, m_DestCol, 2) >= 0 Then str = ChrW(map(m_MapIndex, m_DestCol, 2)) & str
                             End If
                         End If
                 End Select
@@ -186,7 +186,7 @@ Partial Module modCode2Code
                 str = ChrW(GetAdequateAscii(As_Char_1, -1, 0, 0, 0, 0, 0))
                 If m_MapIndex <> 0 Then
                     If m_blnDC Then
-                        If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then str = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & str
+                        If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then str = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & str
                     Else
                         If map(m_MapIndex, m_DestCol, 2) >= 0 Then str = ChrW(map(m_MapIndex, m_DestCol, 2)) & str
                     End If

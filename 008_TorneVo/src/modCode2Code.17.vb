@@ -298,7 +298,7 @@ GotMatch7:
                 Res = ChrW(GetAdequateAscii(Code, -1, 0, 0, 0, 0, 0))
                 If m_MapIndex Then
                     If m_blnDC Then
-                        If mapDC(m_MapIndex, m_DestCol, 1) >= 0 Then
+                        If mapDC(m_MapIndex, m_DestCol, 2) >= 0 Then
                             Res = ChrW(mapDC(m_MapIndex, m_DestCol, 2)) & Res
                         End If
                     Else
