@@ -22,9 +22,9 @@ Partial Module modCode2Code
             Select Case uni
                 Case &H110
                     ' Changing the For variable here skips the second character of the pair, and
-                    ' Next resumes after it. Source must not end on a lead character, because AscW
-                    ' of the empty Mid$ result raises an error.
-                    i = i + 1
+                    ' Next resumes after it. A lead character at the end of Source is read again
+                    ' and converted on its own.
+                    If i < Len(Source) Then i = i + 1
                     uni = AscW(Mid$(Source, i, 1))
                     Select Case uni
                         Case &H98: ret = "И"
@@ -39,7 +39,7 @@ Partial Module modCode2Code
                     End Select
 
                 Case &H143
-                    i = i + 1
+                    If i < Len(Source) Then i = i + 1
                     uni = AscW(Mid$(Source, i, 1))
                     Select Case uni
                         Case &H98: ret = "ј"
@@ -90,7 +90,7 @@ Partial Module modCode2Code
             uni = AscW(Mid$(Source, i, 1))
             Select Case uni
                 Case &H110
-                    i = i + 1
+                    If i < Len(Source) Then i = i + 1
                     uni = AscW(Mid$(Source, i, 1))
                     Select Case uni
                         Case &H160: ret = "NJ"
@@ -111,7 +111,7 @@ Partial Module modCode2Code
                     End Select
 
                 Case &H143
-                    i = i + 1
+                    If i < Len(Source) Then i = i + 1
                     uni = AscW(Mid$(Source, i, 1))
                     Select Case uni
                         Case &H161: ret = "nj"
@@ -166,7 +166,7 @@ Partial Module modCode2Code
             uni = AscW(Mid$(Source, i, 1))
             Select Case uni
                 Case &H110
-                    i = i + 1
+                    If i < Len(Source) Then i = i + 1
                     uni = AscW(Mid$(Source, i, 1))
                     Select Case uni
                         ' "N" followed by zero is N as two bytes; the same applies to J.
@@ -191,7 +191,7 @@ Partial Module modCode2Code
                     End Select
 
                 Case &H143
-                    i = i + 1
+                    If i < Len(Source) Then i = i + 1
                     uni = AscW(Mid$(Source, i, 1))
                     Select Case uni
                         Case &H161: ret = "n" & vbNullChar & "j" & vbNullChar
