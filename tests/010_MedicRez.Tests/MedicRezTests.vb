@@ -83,6 +83,21 @@ Public Class MedicRezTests
     End Sub
 
     <Fact>
+    Public Sub SampledAnalysisIsExportedOnceItIsControlled()
+        Pripremi()
+        Poseta(9110)
+        Exec(Db, "UPDATE PosetaAnaliza SET Analiza='T90', Kontrolisana='', VremeAddNew=NOW() WHERE IID=9110")
+        Tick()
+        Assert.Empty(Directory.GetFiles(Rezultati))
+        Assert.Equal("", zrGetFieldValue("EksImpEks", "PosetaAnaliza", "IID=9110", conn, 1, ""))
+
+        Exec(Db, "UPDATE PosetaAnaliza SET Kontrolisana='4' WHERE IID=9110")
+        Tick()
+        Assert.Single(Directory.GetFiles(Rezultati, "E9110_*"))
+        Assert.Equal("E", zrGetFieldValue("EksImpEks", "PosetaAnaliza", "IID=9110", conn, 1, ""))
+    End Sub
+
+    <Fact>
     Public Sub ReferralWithoutDateGetsOneFromTheReferralBefore()
         Pripremi()
         Exec(Db, "INSERT INTO EUput (IID, Broj, Datum) VALUES (9201, 'R9201', '2026-01-10');" &
