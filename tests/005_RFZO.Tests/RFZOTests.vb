@@ -82,6 +82,14 @@ Public Class RFZOTests
     End Sub
 
     <Fact>
+    Public Sub InsuranceBasis131IsStoredAs1520()
+        StartInsurer()
+        Add("Zahtev", "t-131", "13131313131", "", Now)
+        Tick()
+        Assert.Equal("1520", Rows("Zahtev", "sGUID")("t-131")("OsnovKP"))
+    End Sub
+
+    <Fact>
     Public Sub InvalidBzkAndLboGiveStatus3WithoutACall()
         Add("Zahtev", "t-bad", "11111111111", "00000000000", Now)
         Tick()
