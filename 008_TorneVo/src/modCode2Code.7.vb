@@ -8,7 +8,7 @@ Partial Module modCode2Code
 	Private Function CYROFFICEToLAT1250(ByVal Source As String, Optional ByVal ConvDj As Boolean = False) As String
 		
 		Dim i As Long
-		Dim c_Renamed As String
+		Dim c As String
 		Dim srcLen As Long
 		Dim destLen As Long
 		Dim AsciiCode As Long
@@ -32,23 +32,23 @@ Partial Module modCode2Code
 			' GetAdequateAscii, which returns a single code.
 			Select Case AsciiCode
 				Case Asc1CY.Lje_up
-					c_Renamed = "LJ"
+					c = "LJ"
 				Case Asc1CY.Lje_low
-					c_Renamed = "lj"
+					c = "lj"
 				Case Asc1CY.Nje_up
-					c_Renamed = "NJ"
+					c = "NJ"
 				Case Asc1CY.Nje_low
-					c_Renamed = "nj"
+					c = "nj"
 				Case Asc1CY.Dzhe_low
-					c_Renamed = "dž"
+					c = "dž"
 				Case Asc1CY.Dzhe_up
-					c_Renamed = "DŽ"
+					c = "DŽ"
 				Case Else
-					c_Renamed = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
+					c = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
 			End Select
 			
-			CurrLen = Len(c_Renamed)
-			Mid(rzlt, pos, CurrLen) = c_Renamed
+			CurrLen = Len(c)
+			Mid(rzlt, pos, CurrLen) = c
 			
 			pos = pos + CurrLen
 			
@@ -63,7 +63,7 @@ Partial Module modCode2Code
 	
 	Private Function CYROFFICEToCYR1251(ByVal Source As String, Optional ByVal ConvDj As Boolean = False) As String
 		Dim i As Long
-		Dim c_Renamed As String
+		Dim c As String
 		Dim srcLen As Long
 		Dim destLen As Long
 		Dim rzlt As String
@@ -77,10 +77,10 @@ Partial Module modCode2Code
 		pos = 1
 		For i = 1 To srcLen
 			
-			c_Renamed = ChrW(GetAdequateAscii(AscW(Mid(Source, i, 1)), -1, AscCy.MS, 0, 0, 0, 0))
+			c = ChrW(GetAdequateAscii(AscW(Mid(Source, i, 1)), -1, AscCy.MS, 0, 0, 0, 0))
 			
-			CurrLen = Len(c_Renamed)
-			Mid(rzlt, pos, CurrLen) = c_Renamed
+			CurrLen = Len(c)
+			Mid(rzlt, pos, CurrLen) = c
 			
 			pos = pos + CurrLen
 			
@@ -93,7 +93,7 @@ Partial Module modCode2Code
 	Private Function CYROFFICEToYUSCIICYR(ByVal Source As String, Optional ByVal ConvDj As Boolean = False) As String
 		
 		Dim i As Long
-		Dim c_Renamed As String
+		Dim c As String
 		Dim srcLen As Long
 		Dim destLen As Long
 		Dim rzlt As String
@@ -107,10 +107,10 @@ Partial Module modCode2Code
 		pos = 1
 		For i = 1 To srcLen
 			
-			c_Renamed = ChrW(GetAdequateAscii(AscW(Mid(Source, i, 1)), -1, AscCy.MS, 0, 0, 0, 0))
+			c = ChrW(GetAdequateAscii(AscW(Mid(Source, i, 1)), -1, AscCy.MS, 0, 0, 0, 0))
 			
-			CurrLen = Len(c_Renamed)
-			Mid(rzlt, pos, CurrLen) = c_Renamed
+			CurrLen = Len(c)
+			Mid(rzlt, pos, CurrLen) = c
 			
 			
 			pos = pos + CurrLen
@@ -126,7 +126,7 @@ Partial Module modCode2Code
 	
 	Private Function CYROFFICEToYUSCIILAT(ByVal Source As String, Optional ByVal ConvDj As Boolean = False) As String
 		Dim i As Long
-		Dim c_Renamed As String
+		Dim c As String
 		Dim srcLen As Long
 		Dim destLen As Long
 		Dim AsciiCode As Long
@@ -144,23 +144,23 @@ Partial Module modCode2Code
 			AsciiCode = AscW(Mid(Source, i, 1))
 			Select Case AsciiCode
 				Case Asc1CY.Lje_up
-					c_Renamed = "LJ"
+					c = "LJ"
 				Case Asc1CY.Lje_low
-					c_Renamed = "lj"
+					c = "lj"
 				Case Asc1CY.Nje_up
-					c_Renamed = "NJ"
+					c = "NJ"
 				Case Asc1CY.Nje_low
-					c_Renamed = "nj"
+					c = "nj"
 				Case Asc1CY.Dzhe_low
-					c_Renamed = "d`"
+					c = "d`"
 				Case Asc1CY.Dzhe_up
-					c_Renamed = "D@"
+					c = "D@"
 				Case Else
-					c_Renamed = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
+					c = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
 			End Select
 			
-			CurrLen = Len(c_Renamed)
-			Mid(rzlt, pos, CurrLen) = c_Renamed
+			CurrLen = Len(c)
+			Mid(rzlt, pos, CurrLen) = c
 			
 			
 			pos = pos + CurrLen
@@ -185,7 +185,7 @@ Partial Module modCode2Code
 	Private Function CYROFFICEToCYRUTF8(ByVal Source As String, Optional ByVal ConvDj As Boolean = False) As String
 		
 		Dim i As Long
-		Dim c_Renamed As String
+		Dim c As String
 		Dim srcLen As Long
 		Dim destLen As Long
 		Dim rzlt As String
@@ -199,20 +199,20 @@ Partial Module modCode2Code
 		pos = 1
 		For i = 1 To srcLen
 			
-			c_Renamed = ChrW(GetAdequateAscii(AscW(Mid(Source, i, 1)), -1, AscCy.MS, 0, 0, 0, 0))
+			c = ChrW(GetAdequateAscii(AscW(Mid(Source, i, 1)), -1, AscCy.MS, 0, 0, 0, 0))
 			' When a table is active, its UTF8 entry is placed before the converted character.
 			If m_MapIndex Then
 				
 				If m_blnDC Then
-					If mapDC(m_MapIndex, m_DestCol, MapKolone.UTF8) >= 0 Then c_Renamed = ChrW(mapDC(m_MapIndex, m_DestCol, MapKolone.UTF8)) & c_Renamed
+					If mapDC(m_MapIndex, m_DestCol, MapKolone.UTF8) >= 0 Then c = ChrW(mapDC(m_MapIndex, m_DestCol, MapKolone.UTF8)) & c
 				Else
-					If map(m_MapIndex, m_DestCol, MapKolone.UTF8) >= 0 Then c_Renamed = ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF8)) & c_Renamed
+					If map(m_MapIndex, m_DestCol, MapKolone.UTF8) >= 0 Then c = ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF8)) & c
 				End If
 			End If
 			
 			
-			CurrLen = Len(c_Renamed)
-			Mid(rzlt, pos, CurrLen) = c_Renamed
+			CurrLen = Len(c)
+			Mid(rzlt, pos, CurrLen) = c
 			
 			
 			pos = pos + CurrLen
@@ -228,7 +228,7 @@ Partial Module modCode2Code
 	Private Function CYROFFICEToLATUTF8(ByVal Source As String, Optional ByVal ConvDj As Boolean = False) As String
 		
 		Dim i As Long
-		Dim c_Renamed As String
+		Dim c As String
 		Dim srcLen As Long
 		Dim destLen As Long
 		Dim AsciiCode As Long
@@ -248,28 +248,28 @@ Partial Module modCode2Code
 			AsciiCode = AscW(Mid(Source, i, 1))
 			Select Case AsciiCode
 				Case Asc1CY.Lje_up
-					c_Renamed = "LJ"
+					c = "LJ"
 				Case Asc1CY.Lje_low
-					c_Renamed = "lj"
+					c = "lj"
 				Case Asc1CY.Nje_up
-					c_Renamed = "NJ"
+					c = "NJ"
 				Case Asc1CY.Nje_low
-					c_Renamed = "nj"
+					c = "nj"
 				Case Asc1CY.Dzhe_low
-					c_Renamed = "dĹľ"
+					c = "dĹľ"
 				Case Asc1CY.Dzhe_up
-					c_Renamed = "DĹ˝"
+					c = "DĹ˝"
 				Case Else
-					c_Renamed = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
+					c = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
 					' In this Latin branch the table lookup always reads map, whatever m_blnDC
 					' holds.
 					If m_MapIndex Then
-						If map(m_MapIndex, m_DestCol, MapKolone.UTF8) >= 0 Then c_Renamed = ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF8)) & c_Renamed
+						If map(m_MapIndex, m_DestCol, MapKolone.UTF8) >= 0 Then c = ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF8)) & c
 					End If
 			End Select
 			
-			CurrLen = Len(c_Renamed)
-			Mid(rzlt, pos, CurrLen) = c_Renamed
+			CurrLen = Len(c)
+			Mid(rzlt, pos, CurrLen) = c
 			
 			
 			pos = pos + CurrLen
@@ -284,7 +284,7 @@ Partial Module modCode2Code
 	Private Function CYROFFICEToCYRU(ByVal Source As String, Optional ByVal ConvDj As Boolean = False) As String
 		
 		Dim i As Long
-		Dim c_Renamed As String
+		Dim c As String
 		Dim srcLen As Long
 		Dim destLen As Long
 		Dim rzlt As String
@@ -300,21 +300,21 @@ Partial Module modCode2Code
 		pos = 1
 		For i = 1 To srcLen
 			
-			c_Renamed = ChrW(GetAdequateAscii(AscW(Mid(Source, i, 1)), -1, AscCy.MS, 0, 0, 0, 0))
+			c = ChrW(GetAdequateAscii(AscW(Mid(Source, i, 1)), -1, AscCy.MS, 0, 0, 0, 0))
 			
 			If m_MapIndex Then
 				If m_blnDC Then
-					If mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c_Renamed = c_Renamed & ChrW(mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16))
+					If mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c = c & ChrW(mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16))
 				Else
-					If map(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c_Renamed = c_Renamed & ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF16))
+					If map(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c = c & ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF16))
 				End If
 			Else
 				' With no table, the second character of each pair is vbNullChar.
-				c_Renamed = c_Renamed & vbNullChar
+				c = c & vbNullChar
 			End If
 			
-			CurrLen = Len(c_Renamed)
-			Mid(rzlt, pos, CurrLen) = c_Renamed
+			CurrLen = Len(c)
+			Mid(rzlt, pos, CurrLen) = c
 			
 			pos = pos + CurrLen
 			
@@ -327,7 +327,7 @@ Partial Module modCode2Code
 	Private Function CYROFFICEToLATU(ByVal Source As String, Optional ByVal ConvDj As Boolean = False) As String
 		
 		Dim i As Long
-		Dim c_Renamed As String
+		Dim c As String
 		Dim srcLen As Long
 		Dim destLen As Long
 		Dim AsciiCode As Long
@@ -347,32 +347,32 @@ Partial Module modCode2Code
 			' four characters long.
 			Select Case AsciiCode
 				Case Asc1CY.Lje_up
-					c_Renamed = "L" & vbNullChar & "J" & vbNullChar
+					c = "L" & vbNullChar & "J" & vbNullChar
 				Case Asc1CY.Lje_low
-					c_Renamed = "l" & vbNullChar & "j" & vbNullChar
+					c = "l" & vbNullChar & "j" & vbNullChar
 				Case Asc1CY.Nje_up
-					c_Renamed = "N" & vbNullChar & "J" & vbNullChar
+					c = "N" & vbNullChar & "J" & vbNullChar
 				Case Asc1CY.Nje_low
-					c_Renamed = "n" & vbNullChar & "j" & vbNullChar
+					c = "n" & vbNullChar & "j" & vbNullChar
 				Case Asc1CY.Dzhe_low
-					c_Renamed = "d" & vbNullChar & "~" & ChrW(1)
+					c = "d" & vbNullChar & "~" & ChrW(1)
 				Case Asc1CY.Dzhe_up
-					c_Renamed = "D" & vbNullChar & "}" & ChrW(1)
+					c = "D" & vbNullChar & "}" & ChrW(1)
 				Case Else
-					c_Renamed = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
+					c = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
 					If m_MapIndex Then
 						If m_blnDC Then
-							If mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c_Renamed = c_Renamed & ChrW(mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16))
+							If mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c = c & ChrW(mapDC(m_MapIndex, m_DestCol, MapKolone.UTF16))
 						Else
-							If map(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c_Renamed = c_Renamed & ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF16))
+							If map(m_MapIndex, m_DestCol, MapKolone.UTF16) >= 0 Then c = c & ChrW(map(m_MapIndex, m_DestCol, MapKolone.UTF16))
 						End If
 					Else
-						c_Renamed = c_Renamed & vbNullChar
+						c = c & vbNullChar
 					End If
 			End Select
 			
-			CurrLen = Len(c_Renamed)
-			Mid(rzlt, pos, CurrLen) = c_Renamed
+			CurrLen = Len(c)
+			Mid(rzlt, pos, CurrLen) = c
 			
 			pos = pos + CurrLen
 			
@@ -389,7 +389,7 @@ Partial Module modCode2Code
 	''' </summary>
 	Private Function CYRUTF8ToLAT1250(ByVal Source As String, Optional ByVal ConvDj As Boolean = False) As String
 		Dim i As Long
-		Dim c_Renamed As String
+		Dim c As String
 		Dim srcLen As Long
 		Dim destLen As Long
 		Dim AsciiCode As Long
@@ -414,13 +414,13 @@ Partial Module modCode2Code
 					AsciiCode = AscW(Mid(Source, i, 1))
 					Select Case AsciiCode
 						Case 352
-							c_Renamed = "NJ"
+							c = "NJ"
 						Case 377
-							c_Renamed = "DŽ"
+							c = "DŽ"
 						Case 8240
-							c_Renamed = "LJ"
+							c = "LJ"
 						Case Else
-							c_Renamed = ChrW(GetAdequateAscii(AsciiCode, 272, AscLatn.Business, 0, 0, 0, 0))
+							c = ChrW(GetAdequateAscii(AsciiCode, 272, AscLatn.Business, 0, 0, 0, 0))
 					End Select
 					
 				Case 323
@@ -428,13 +428,13 @@ Partial Module modCode2Code
 					AsciiCode = AscW(Mid(Source, i, 1))
 					Select Case AsciiCode
 						Case 353
-							c_Renamed = "nj"
+							c = "nj"
 						Case 378
-							c_Renamed = "dž"
+							c = "dž"
 						Case 8482
-							c_Renamed = "lj"
+							c = "lj"
 						Case Else
-							c_Renamed = ChrW(GetAdequateAscii(AsciiCode, 323, AscLatn.Business, 0, 0, 0, 0))
+							c = ChrW(GetAdequateAscii(AsciiCode, 323, AscLatn.Business, 0, 0, 0, 0))
 					End Select
 					
 				Case 196, 313
@@ -443,22 +443,22 @@ Partial Module modCode2Code
 					AsciiCode = AscW(Mid(Source, i, 1))
 					' AsciiLat passes the lead value so that GetAdequateAscii can resolve the
 					' pair.
-					c_Renamed = ChrW(GetAdequateAscii(AsciiCode, AsciiLat, AscLatn.Free, 6, 1, 1, 1))
+					c = ChrW(GetAdequateAscii(AsciiCode, AsciiLat, AscLatn.Free, 6, 1, 1, 1))
 					If m_MapIndex Then
 						
 						If m_blnDC Then
 							' In this branch the table row m_MapIndex is read at column UTF16, not
 							' m_DestCol, and its UTF8 entry is prepended.
-							If mapDC(m_MapIndex, MapKolone.UTF16, MapKolone.UTF8) >= 0 Then c_Renamed = ChrW(mapDC(m_MapIndex, MapKolone.UTF16, MapKolone.UTF8)) & c_Renamed
+							If mapDC(m_MapIndex, MapKolone.UTF16, MapKolone.UTF8) >= 0 Then c = ChrW(mapDC(m_MapIndex, MapKolone.UTF16, MapKolone.UTF8)) & c
 						Else
-							If map(m_MapIndex, MapKolone.UTF16, MapKolone.UTF8) >= 0 Then c_Renamed = ChrW(map(m_MapIndex, MapKolone.UTF16, MapKolone.UTF8)) & c_Renamed
+							If map(m_MapIndex, MapKolone.UTF16, MapKolone.UTF8) >= 0 Then c = ChrW(map(m_MapIndex, MapKolone.UTF16, MapKolone.UTF8)) & c
 						End If
 					End If
 				Case Else
-					c_Renamed = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
+					c = ChrW(GetAdequateAscii(AsciiCode, -1, AscLatn.Business, 0, 0, 0, 0))
 			End Select
-			CurrLen = Len(c_Renamed)
-			Mid(rzlt, pos, CurrLen) = c_Renamed
+			CurrLen = Len(c)
+			Mid(rzlt, pos, CurrLen) = c
 			
 			pos = pos + CurrLen
 			
