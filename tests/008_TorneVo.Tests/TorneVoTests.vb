@@ -86,7 +86,7 @@ Public Class TorneVoTests
     End Sub
 
     <Fact>
-    Public Sub J1MergesReferralsOfOneVisit()
+    Public Sub MergesReferralsOfOneVisit()
         ' Referral 01 has no analyses; the analysis rows without RBr belong to the visit's last referral.
         Exec(Db, "INSERT INTO Poseta (IID, IIDProtokola) VALUES (8301, 8301);" &
              "INSERT INTO PosetaUput (IIDPosete, RBr, BrojUputa) VALUES (8301, '01', '708301'), (8301, '02', '708302');" &
@@ -98,7 +98,7 @@ Public Class TorneVoTests
     End Sub
 
     <Fact>
-    Public Sub J2TagsAllButOneDuplicate()
+    Public Sub TagsAllButOneDuplicate()
         Exec(Db, "INSERT INTO Poseta (IID, IIDProtokola) VALUES (8401, 8401);" &
              "INSERT INTO PosetaAnaliza (IID, IIDPosete, RBr, Analiza) VALUES (8401, 8401, '01', 'T81'), (8402, 8401, '01', 'T81');" &
              "INSERT INTO PosetaAnalizaHemPar (IID, IIDPoseteAnalize, HemPar, Izmeren, Kontrolisan) VALUES (8401, 8401, 'T81', '4', '4'), (8402, 8402, 'T81', '4', '2'), (8403, 8401, 'T81', '4', '4')")
