@@ -523,9 +523,6 @@ Partial Module modTelreNix
                     rs2.MoveNext()
                 Loop
 
-                rs2.Close()
-                rs2 = Nothing
-
                 rs.Filter = 0
 
             End If
@@ -534,7 +531,7 @@ Partial Module modTelreNix
             WF(g_LogFile, VB.Now & " Greška pri dohvatanju kandidata za slanje: " & lErr & vbNewLine & sErr)
         End If
 
-        If Not rs2 Is Nothing Then rs2.Close()
+        rs2.Close()
         DajKandidateZaESlanje = rs
 
         g_lRadi = 0

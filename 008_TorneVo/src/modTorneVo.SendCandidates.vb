@@ -169,9 +169,6 @@ Partial Module modTorneVo
                     rsResult_BHMPIS_Distinct.MoveNext()
                 Loop
 
-                rsResult_BHMPIS_Distinct.Close()
-                rsResult_BHMPIS_Distinct = Nothing
-
                 rsResult_BHMPIS.Filter = FilterGroupEnum.adFilterNone
 
             End If 'rsResult_BHMPIS.RecordCount > 0
@@ -180,10 +177,7 @@ Partial Module modTorneVo
             Call WF(g_LogFile, Now & " Greška pri dohvatanju kandidata za slanje: " & lErr & vbCrLf & sErr)
         End If
 
-        If rsResult_BHMPIS_Distinct IsNot Nothing Then
-            rsResult_BHMPIS_Distinct.Close()
-            rsResult_BHMPIS_Distinct = Nothing
-        End If
+        rsResult_BHMPIS_Distinct.Close()
 
         DajKandidateZaESlanje = rsResult_BHMPIS
 

@@ -161,8 +161,6 @@ Partial Module modMedicRez
 
                     ProtokolPrijema1.MoveNext()
                 Loop
-                ProtokolPrijema1.Close()
-                ProtokolPrijema1 = Nothing
 
                 ProtokolPrijema.Filter = ADODB.FilterGroupEnum.adFilterNone
 
@@ -174,7 +172,7 @@ Partial Module modMedicRez
             WF(g_LogFile, Now & " Greška pri dohvatanju kandidata za slanje: " & lErrorNumber & vbNewLine & sErrorMsg)
 		End If
 		
-		If Not ProtokolPrijema1 Is Nothing Then ProtokolPrijema1.Close()
+		ProtokolPrijema1.Close()
 		DajKandidateZaESlanje = ProtokolPrijema
 		' Reset on every path, including failure.
 		g_lRadi = 0
