@@ -654,7 +654,6 @@ Module modRFZO
                             Next lWSDL
                             On Error Resume Next
                             objXmlHttp = Nothing
-                            On Error Resume Next
                             sSQL = sSQL & ",Prezime='" & sPrezime & "'"
                             sSQL = sSQL & ",Ime='" & sIme & "'"
                             sSQL = sSQL & ",ImeRoditelja='" & sSrednjeIme & "'"
