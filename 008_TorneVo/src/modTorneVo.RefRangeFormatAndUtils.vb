@@ -268,38 +268,29 @@ Partial Module modTorneVo
     Private Sub FtpUploadFile(ByVal filetoupload As String, ByVal ftpuri As String, ByVal ftpusername As String, ByVal ftppassword As String)
         Dim reqFTP As System.Net.FtpWebRequest
         reqFTP = CType(Net.FtpWebRequest.Create(ftpuri), System.Net.FtpWebRequest)
-        Try
-            reqFTP.Method = System.Net.WebRequestMethods.Ftp.UploadFile
-            reqFTP.Credentials = New System.Net.NetworkCredential(ftpusername, ftppassword)
-            ' The whole file is read into memory so ContentLength can be set before sending. Any
-            ' failure here is passed on to the caller.
-            Dim fileContents As Byte() = System.IO.File.ReadAllBytes(filetoupload)
+        reqFTP.Method = System.Net.WebRequestMethods.Ftp.UploadFile
+        reqFTP.Credentials = New System.Net.NetworkCredential(ftpusername, ftppassword)
+        ' The whole file is read into memory so ContentLength can be set before sending. Any
+        ' failure here is passed on to the caller.
+        Dim fileContents As Byte() = System.IO.File.ReadAllBytes(filetoupload)
 
-            reqFTP.ContentLength = fileContents.Length
+        reqFTP.ContentLength = fileContents.Length
 
-            Using stream As IO.Stream = reqFTP.GetRequestStream()
-                stream.Write(fileContents, 0, fileContents.Length)
-                stream.Close()
-            End Using
-        Catch ex As Exception
-            Throw
-        End Try
+        Using stream As IO.Stream = reqFTP.GetRequestStream()
+            stream.Write(fileContents, 0, fileContents.Length)
+            stream.Close()
+        End Using
     End Sub
     Private Sub FTPDownloadFile(ByVal downloadpath As String, ByVal ftpuri As String, ByVal ftpusername As String, ByVal ftppassword As String)
         Dim request As New System.Net.WebClient()
         request.Credentials = New System.Net.NetworkCredential(ftpusername, ftppassword)
-        ' Download errors are outside the Try and reach the caller. Failures while writing
-        ' the local file are passed on too, and File.Create overwrites an existing file.
+        ' Download errors and failures while writing the local file reach the caller, and
+        ' File.Create overwrites an existing file.
         Dim filedata As Byte() = request.DownloadData(ftpuri)
-        Try
-            Dim filestream As IO.FileStream = System.IO.File.Create(downloadpath)
+        Dim filestream As IO.FileStream = System.IO.File.Create(downloadpath)
 
-            filestream.Write(filedata, 0, filedata.Length)
-            filestream.Close()
-
-        Catch ex As Exception
-            Throw
-        End Try
+        filestream.Write(filedata, 0, filedata.Length)
+        filestream.Close()
     End Sub
     ''' <summary>
     ''' Reads or sets a tag of the form "&lt;::name:=:value::&gt;" inside sDesc. When setting, an
