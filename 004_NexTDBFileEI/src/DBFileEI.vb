@@ -123,6 +123,7 @@ Public Class DBFileEI
                         BinWriter2 = New StreamReader(fs)
                         ReDim FilePUT(fs.Length - 1)
                         fs.Read(FilePUT, 0, fs.Length)
+                        BinWriter2.Close()
 
                         If Err.Number = 0 Then
                             Err.Clear()
@@ -157,7 +158,7 @@ Public Class DBFileEI
                             rsWZ = Nothing
                             'prelazimo na dodavanje fajla
                             Err.Clear()
-                            cmd.Parameters.Add("@bytes", OleDb.OleDbType.Binary, fs.Length).Value = FilePUT
+                            cmd.Parameters.Add("@bytes", OleDb.OleDbType.Binary, FilePUT.Length).Value = FilePUT
                             cmd.ExecuteNonQuery()
 
 
@@ -301,7 +302,7 @@ Public Class DBFileEI
                         End If
                         FileClose(FilePtr)
                         If Err.Number <> 0 Then
-                            sReturn = False
+                            sReturn = ""
                         Else
                             sReturn = sFilePath
                         End If
@@ -454,6 +455,7 @@ d:
         'pravo prostora za pogresno koriscenje ima u stvarnim višekorisnickim okruzenjima
         Dim sw As StreamWriter, sr As StreamReader
         Dim sOld As String
+        Dim nPokusaj As Long
         If bLog And sFilePath <> "" Then
             bPisanjeLogaUToku = True
 
@@ -475,17 +477,22 @@ d:
 
                 If Err.Number = 0 Then Exit While
 a:
+                nPokusaj = nPokusaj + 1
+                If nPokusaj >= 100 Then GoTo b
             End While
 
             sText = sOld & vbNewLine & Date.Now & " " & sText
+            nPokusaj = 0
             Do
                 Err.Clear()
                 sw = New StreamWriter(sFilePath)
-            Loop While Err.Number <> 0
+                nPokusaj = nPokusaj + 1
+            Loop While Err.Number <> 0 And nPokusaj < 100
             sw.Write(sText)
             sw.Close()
             sw = Nothing
 
+b:
             bPisanjeLogaUToku = False
             On Error GoTo 0
         End If

@@ -39,6 +39,7 @@ Public Class DBFileEITests
         Dim back As String = Path.Combine(dir, "back5.bin")
         For Each src In {NewFile("nalaz5.pdf", 70000, 1), NewFile("nalaz5b.pdf", 3000, 2)}   ' insert, then update
             Assert.Equal("5", Store(src, "ID", "5", ""))
+            File.Open(src, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()   ' released after the upload
             Assert.Equal(back, f.NasnimiFajlIzBazeNaDisk(conn, back, "Nalaz", "ID", "5", "Fajl"))
             Assert.Equal(File.ReadAllBytes(src), File.ReadAllBytes(back))
         Next
@@ -52,6 +53,16 @@ Public Class DBFileEITests
         Assert.Equal("7 'O''B'", Store(src, "ID;Sifra", "7;O'B", ""))
         Assert.Equal(back, New NexTDBFileEI.DBFileEI().NasnimiFajlIzBazeNaDisk(conn, back, "Nalaz", "ID;Sifra", "7;O'B", "Fajl"))
         Assert.Equal(File.ReadAllBytes(src), File.ReadAllBytes(back))
+    End Sub
+
+    <Fact>
+    Public Sub MissingFolderEndsTheCallsWithoutHangingAndExportGivesEmpty()
+        conn.Execute("DELETE FROM Nalaz WHERE ID=6")
+        Dim src As String = NewFile("nalaz6.pdf", 2000, 4)
+        Dim upload = Threading.Tasks.Task.Run(Function() Store(src, "ID", "6", Path.Combine(dir, "no_such_dir", "dbfileei.log")))
+        Assert.True(upload.Wait(TimeSpan.FromSeconds(30)), "the log in a missing folder must not hang the upload")
+        Assert.Equal("6", upload.Result)
+        Assert.Equal("", New NexTDBFileEI.DBFileEI().NasnimiFajlIzBazeNaDisk(conn, Path.Combine(dir, "no_such_dir", "back6.bin"), "Nalaz", "ID", "6", "Fajl"))
     End Sub
 
     <Fact>
