@@ -276,11 +276,10 @@ Public Class KZO
             rs.Fields("OsnovKPCode").Value = sOKP
             ' Selects the mapping row for the card's code that is valid today: VaziOd on or before
             ' today, and VaziDo either after today or null. Doubling single quotes keeps a quote
-            ' inside the card value from ending the literal. The dates go in unquoted, in the
-            ' current culture's short date format, so the date comparison in the filter follows
-            ' that format. Setting Filter replaces whatever filter the previous call left on this
-            ' shared recordset.
-            rsKZOOKP.Filter = "(KZOO = '" & Replace(sOKP, "'", "''") & "' AND VaziOd<=" & DateTime.Today.ToShortDateString & " AND VaziDo>" & DateTime.Today.ToShortDateString & ") OR (KZOO = '" & Replace(sOKP, "'", "''") & "' AND VaziOd<=" & DateTime.Today.ToShortDateString & " AND VaziDo = null)"
+            ' inside the card value from ending the literal. The dates go between # delimiters, in
+            ' the current culture's short date format. Setting Filter replaces whatever filter the
+            ' previous call left on this shared recordset.
+            rsKZOOKP.Filter = "(KZOO = '" & Replace(sOKP, "'", "''") & "' AND VaziOd<=#" & DateTime.Today.ToShortDateString & "# AND VaziDo>#" & DateTime.Today.ToShortDateString & "#) OR (KZOO = '" & Replace(sOKP, "'", "''") & "' AND VaziOd<=#" & DateTime.Today.ToShortDateString & "# AND VaziDo = null)"
             ' Only the first row that passes the filter is used. When nothing matches, OsnovKP
             ' keeps the value it was given when the row was created.
             If Not (rsKZOOKP.BOF Or rsKZOOKP.EOF) Then rs.Fields("OsnovKP").Value = rsKZOOKP.Fields("OsnovKP").Value

@@ -34,7 +34,7 @@ Friend Class Crit
 End Class
 
 ''' <summary>Criteria: field op value, joined with AND/OR (any case) and parentheses. Values are
-''' 'text', numbers, null, or dates written unquoted in the current culture's short-date format.</summary>
+''' 'text', numbers, null, or #dates# in the current culture's short-date format.</summary>
 Friend Class FilterParser
     Private ReadOnly _s As String
     Private ReadOnly _fields As Fields
@@ -127,7 +127,7 @@ Friend Class FilterParser
                 value = Nothing
             ElseIf Double.TryParse(t, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then
                 value = d
-            ElseIf Date.TryParse(t.Trim("#"c), CultureInfo.CurrentCulture, DateTimeStyles.None, dt) Then
+            ElseIf t.Length > 2 AndAlso t.StartsWith("#") AndAlso t.EndsWith("#") AndAlso Date.TryParse(t.Trim("#"c), CultureInfo.CurrentCulture, DateTimeStyles.None, dt) Then
                 value = dt
             Else
                 Throw Bad()
