@@ -77,7 +77,7 @@ Partial Module modCode2Code
             Case AscW("Ä"), AscW("Ĺ")
                 If i < size Then
                     nextCode = AscW(Mid$(Source, i + 1, 1))
-                    c = ChrW(GetAdequateAscii(nextCode, asciiCode, 2, 6, 2, 2, 1))
+                    c = ChrW(GetAdequateAscii(nextCode, asciiCode, 2, 6, 2, 1, 1))
                     If m_MapIndex Then
                         ' The second character is consumed only when a map index is set. With
                         ' m_MapIndex = 0 it is read here and then converted again on its own in

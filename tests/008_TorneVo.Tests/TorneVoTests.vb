@@ -112,6 +112,10 @@ Public Class TorneVoTests
         Dim cyrillic = ConvertString(latin, TextType.LAT1250, TextType.CYROFFICE, False)
         Assert.Equal("Чачак, Шабац, Ђурђево: џак, љиљан, коњ", cyrillic)
         Assert.Equal(latin, ConvertString(cyrillic, TextType.CYROFFICE, TextType.LAT1250, False))
+        ' Latin letters in Cyrillic UTF-8 text (read through code page 1250) become one Cyrillic letter each.
+        Dim cp1250 = Text.Encoding.GetEncoding(1250)
+        Assert.Equal(cp1250.GetString(Text.Encoding.GetEncoding(1251).GetBytes("ч ш ж Ђ")),
+                     ConvertString(cp1250.GetString(Text.Encoding.UTF8.GetBytes("č š ž Đ")), TextType.CYRUTF8, TextType.CYR1251, False))
     End Sub
 
     Private Shared Started As Boolean
