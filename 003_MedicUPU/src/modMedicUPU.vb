@@ -1711,7 +1711,7 @@ Pokusaj:
     Public Function zrSegment(ByVal segFrom As String, ByVal segBegin As String, ByVal segEnd As String _
                             , Optional ByVal segOrder As Integer = 1 _
                             , Optional ByVal segInclude As Integer = 0 _
-                            , Optional ByVal segPos As Long = 1 _
+                            , Optional ByRef segPos As Long = 1 _
                             , Optional ByVal segRek As Boolean = False _
                             , Optional ByVal optCompare As CompareMethod = CompareMethod.Binary) As String
         '*SEGORDER: koji po redu se trazi segment, -1 razmatra sve segmente
@@ -1783,7 +1783,7 @@ Pokusaj:
             zrSegment = Mid(IIf(optCompare = CompareMethod.Text, sFromI, segFrom), p1 - L1, p2 - p1 + L1 + L2)
         End If
 
-        If segOrder = -1 Then segPos = p2 + Len(segEnd) + 1
+        If segOrder = -1 Then segPos = p2 + Len(segEnd)
 ProveriExit:
     End Function
 

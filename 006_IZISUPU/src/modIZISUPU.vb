@@ -941,7 +941,7 @@ PonovoOtvori:
     Public Function zrSegment(ByVal segFrom As String, ByVal segBegin As String, ByVal segEnd As String, _
                     Optional ByVal segOrder As Integer = 1, _
                     Optional ByVal segInclude As Integer = 0, _
-                    Optional ByVal segPos As Long = 1, _
+                    Optional ByRef segPos As Long = 1, _
                     Optional ByVal segRek As Boolean = False, _
                     Optional ByVal optCompare As CompareMethod = CompareMethod.Binary) _
                         As String
@@ -1000,7 +1000,7 @@ PonovoOtvori:
         Else
             zrSegment = Mid(IIf(optCompare = vbTextCompare, SegmentFromOriginal, segFrom), p - l_b, p2 - p + l_b + l_e)
         End If
-        If segOrder = -1 Then segPos = p2 + Len(segEnd) + 1
+        If segOrder = -1 Then segPos = p2 + Len(segEnd)
 
 
     End Function

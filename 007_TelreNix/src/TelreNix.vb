@@ -271,7 +271,7 @@ Partial Module modTelreNix
                      ByVal segEnd As String, _
                      Optional ByVal segOrder As Integer = 1, _
                      Optional ByVal segInclude As Integer = 0, _
-                     Optional ByVal segPos As Long = 1, _
+                     Optional ByRef segPos As Long = 1, _
                      Optional ByVal segRek As Boolean = False, _
                      Optional ByVal optCompare As CompareMethod = CompareMethod.Binary) As String
         Dim i As Long, j As Long, Pos As Long, Count As Long, nOrder As Long
@@ -361,7 +361,7 @@ Partial Module modTelreNix
         End If
 
         If segOrder = -1 Then
-            segPos = j + Len(segEnd) + 1
+            segPos = j + Len(segEnd)
         End If
 
 ExitError:

@@ -325,7 +325,7 @@ Partial Module modTorneVo
             ByVal segEnd As String, _
             Optional ByVal segOrder As Integer = 1, _
             Optional ByVal segInclude As Integer = 0, _
-            Optional ByVal segPos As Long = 1, _
+            Optional ByRef segPos As Long = 1, _
             Optional ByVal segRek As Boolean = False, _
             Optional ByVal optCompare As Microsoft.VisualBasic.CompareMethod = Microsoft.VisualBasic.CompareMethod.Binary) As String
 
@@ -399,7 +399,7 @@ Partial Module modTorneVo
         Else
             sRet = Mid(IIf(optCompare = Microsoft.VisualBasic.CompareMethod.Text, sFromRAW, segFrom), [iF] - lLenBegin, iE - [iF] + lLenBegin + lLenEnd)
         End If
-        If segOrder = -1 Then segPos = iE + Len(segEnd) + 1
+        If segOrder = -1 Then segPos = iE + Len(segEnd)
         zrSegment = sRet
     End Function
     ''' <summary>
