@@ -192,9 +192,8 @@ Public Module JsonExtensions
         If bExists Then
             ' Prefixing "" turns a Null field into text, so an empty argument counts as equal to a
             ' Null column and triggers no write.
-            If "" & rs.Fields("JMBG").Value <> sJMBG Then
-                ' A row found by EksID gets whatever JMBG was passed, including an empty or
-                ' placeholder value.
+            ' A row found by EksID keeps its JMBG unless the passed one is valid.
+            If "" & rs.Fields("JMBG").Value <> sJMBG And sJMBG <> "" And sJMBG <> "1111111111111" And sJMBG <> "0000000000000" And CheckJMBG(sJMBG, SQLServer) Then
                 rs.Fields("JMBG").Value = sJMBG
                 bUpdate = True
             End If

@@ -417,7 +417,7 @@ Izlaz:
 
         rsRez.Fields("DatumRodjenja").Value = CDate(sPom)
 
-        sPom = UCase(jPatient.SelectToken("sex").ToString)
+        sPom = UCase(CStr(jPatient.SelectToken("sex")))
         ' M stays M, and Ž, Z or F become Ž. Anything else is taken from a valid JMBG or left
         ' empty.
         If Not sPom = "M" Then
@@ -660,13 +660,13 @@ Izlaz:
                 End With
                 sSQL = sSQL & ")"
 
+                conn.Execute(sSQL)
+
                 iPom = Err.Number
                 sPom1 = Err.Description
                 If iPom Then
                     bGreska = True
                 End If
-
-                conn.Execute(sSQL)
 
                 On Error GoTo 0
 

@@ -202,7 +202,8 @@ Module JsonExtensions
             End If
         End If
         If bNewRecord Then
-            If "" & rs("JMBG").Value <> sJMBG Then
+            ' A row found by EksID keeps its JMBG unless the passed one is valid.
+            If "" & rs("JMBG").Value <> sJMBG And sJMBG <> "" And sJMBG <> "1111111111111" And sJMBG <> "0000000000000" And CheckJMBG(sJMBG, SQLServer) Then
                 rs("JMBG").Value = sJMBG
                 bUpd = True
             End If
@@ -607,8 +608,8 @@ Module JsonExtensions
         rsUput("DatumRodjenja").Value = CDate(sDate)
 
         ' M stays M, and Ž, Z and F all become Ž. Anything else comes from the JMBG when it passes
-        ' CheckJMBG, otherwise it is left empty. A "sex" property must be present.
-        sDate = UCase(jPatient.SelectToken("sex").ToString)
+        ' CheckJMBG, otherwise it is left empty, as when "sex" is missing.
+        sDate = UCase(CStr(jPatient.SelectToken("sex")))
         Select Case sDate
             Case "M"
             Case "Ž", "Z", "F"

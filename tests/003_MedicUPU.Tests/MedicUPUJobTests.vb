@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Newtonsoft.Json.Linq
 Imports Xunit
 Imports ReferralService
 
@@ -44,6 +45,33 @@ Public Class MedicUPUJobTests
         Dim copy = Directory.GetFiles(Path.Combine(Bin, "PreuzetiUputi"), iid & "_9900001_*.TXT")
         Assert.Single(copy)
         Assert.Contains("""Petrović""", File.ReadAllText(copy(0)))
+    End Sub
+
+    <Fact>
+    Public Sub ReferralWithoutSexOrDoctorJmbgIsStoredAndTheDoctorKeepsHisJmbg()
+        Exec(Db, "INSERT INTO Lekar(Lekar,EksID,EksTag,JMBG) VALUES('99977','9977','DRMEDIC','0101975715001')")
+        Dim uput = JObject.Parse(File.ReadAllText(Path.Combine(Uputi, "01.json")))
+        CType(uput("patient"), JObject).Remove("sex")
+        uput("patient")("jmbg") = "0101990710008"
+        uput("physician")("jmbg") = ""
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "medicupu_" & Guid.NewGuid().ToString("N"))).FullName
+        Try
+            File.WriteAllText(Path.Combine(folder, "01.json"), uput.ToString())
+            Tick(folder, "", Password)
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+        Assert.Equal("M", Scalar(Db, "SELECT Pol FROM EUput WHERE EksID='9900001'"))   ' from the patient's JMBG
+        Assert.Equal("0101975715001", Scalar(Db, "SELECT JMBG FROM Lekar WHERE EksID='9977'"))
+    End Sub
+
+    <Fact>
+    Public Sub ReferralWhoseInsertFailsIsNotCounted()
+        ' The key table lags behind EUput, so the first referral gets a key that is taken already.
+        Exec(Db, "INSERT INTO EUput(IID,EksID) VALUES(990099,'9900099'); REPLACE INTO NexTKeys(Tabela,Vrednost) VALUES('EUput',990098)")
+        Tick(Uputi, "", Password)
+        Assert.Equal("9900002", Scalar(Db, "SELECT GROUP_CONCAT(EksID) FROM EUput WHERE EksID IN ('9900001','9900002')"))
+        Assert.Equal("0", Scalar(Db, "SELECT Vrednost FROM GeneralSekcijaParametara WHERE Parametar='EUputTotalRows'"))
     End Sub
 
     <Fact>

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Newtonsoft.Json.Linq
 Imports Xunit
 Imports ReferralService
 
@@ -45,6 +46,23 @@ Public Class IZISUPUJobTests
     End Sub
 
     <Fact>
+    Public Sub ReferralWithoutSexIsStoredAndTheDoctorKeepsHisJmbg()
+        Exec(Db, "INSERT INTO Lekar(Lekar,EksID,EksTag,JMBG) VALUES('99907','LEK-7','IZISRS','0101975715001')")
+        Dim uput = JObject.Parse(File.ReadAllText(Path.Combine(Data, "uputi", "1.json")))   ' its doctor comes without a JMBG
+        CType(uput("patient"), JObject).Remove("sex")
+        uput("patient")("jmbg") = "0101990710008"
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "izisupu_" & Guid.NewGuid().ToString("N"))).FullName
+        Try
+            File.WriteAllText(Path.Combine(folder, "1.json"), uput.ToString())
+            Tick("", folder)
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+        Assert.Equal("M", Scalar(Db, "SELECT Pol FROM EUput WHERE EksID='IZ-1001'"))   ' from the patient's JMBG
+        Assert.Equal("0101975715001", Scalar(Db, "SELECT JMBG FROM Lekar WHERE EksID='LEK-7'"))
+    End Sub
+
+    <Fact>
     Public Sub TickMarksDeletedReferral()
         Tick(Path.Combine(Data, "obrisani.txt"))
         Assert.Equal("D|1", Scalar(Db, "SELECT CONCAT_WS('|',Brisan,VremeDelete IS NOT NULL) FROM EUput WHERE EksID='IZ-1001'"))
@@ -66,8 +84,8 @@ Public Class IZISUPUJobTests
         Assert.NotEqual(logs, Path.GetDirectoryName(kept(0)))
     End Sub
 
-    Private Sub Tick(ByVal deletedFile As String)
-        Dim srv As New ReferralServer(Port, Path.Combine(Data, "uputi"), deletedFile, "", "")
+    Private Sub Tick(ByVal deletedFile As String, Optional ByVal folder As String = Nothing)
+        Dim srv As New ReferralServer(Port, If(folder, Path.Combine(Data, "uputi")), deletedFile, "", "")
         srv.Start()
         Try
             g_sDatumZaBrisanje = ""   ' as in a freshly started service: its first tick runs the daily purge
