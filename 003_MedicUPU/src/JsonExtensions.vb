@@ -44,10 +44,13 @@ Public Module JsonExtensions
             bExists = System.IO.File.Exists(sFilePath)
             If bExists Then
                 objReadFile = New System.IO.StreamReader(sFilePath)
-                ' If the read fails, the previous text stays empty and the file is rewritten with
-                ' only the new text.
+                ' If the read fails, the file is left as it is and the new text is dropped.
                 On Error Resume Next
                 sPrevText = objReadFile.ReadToEnd
+                If Err.Number <> 0 Then
+                    objReadFile.Close()
+                    Exit Sub
+                End If
                 On Error GoTo 0
                 objReadFile.Close()
                 objReadFile = Nothing

@@ -848,7 +848,7 @@ Izlaz:
             rs0 = zrGetRs(conn, "SELECT IID,Brisan FROM EUput WHERE EUput.EksID='" & zrSqlStr(sID) & "' AND EUput.EksID<>'' AND EUput.IID<>0", ADODB.CursorLocationEnum.adUseClient, 10, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
             Do While Not rs0.EOF
 
-                If UCase(zrNz(rs0.Fields("Brisan").Value, "")) <> "D" Then
+                If UCase(zrNz("" & rs0.Fields("Brisan").Value, "")) <> "D" Then
                     sSQL = "UPDATE EUput SET Brisan='D',VremeDelete=" & zrSqlDate(Now(), SQLServer) & " WHERE IID=" & rs0.Fields("IID").Value
                     conn.Execute(sSQL)
                 End If

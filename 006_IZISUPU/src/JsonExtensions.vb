@@ -52,7 +52,7 @@ Module JsonExtensions
 
     ''' <summary>
     ''' Append works by reading the whole file and rewriting it with the new text added. If the read
-    ''' fails, the earlier text is lost and only the new text remains.
+    ''' fails, the file is left as it is and the new text is dropped.
     ''' </summary>
     Public Sub StringToFile(sFilePath As String, sText As String, Optional ByVal Append As Boolean = False)
         Dim sr As StreamReader
@@ -64,6 +64,10 @@ Module JsonExtensions
                 sr = New StreamReader(sFilePath)
                 On Error Resume Next
                 PriorText = sr.ReadToEnd()
+                If Err.Number <> 0 Then
+                    sr.Close()
+                    Exit Sub
+                End If
                 On Error GoTo 0
                 sr.Close()
                 sr = Nothing

@@ -263,7 +263,7 @@ Module modIZISUPU
             rsTemp = zrGetRs(conn, "SELECT IID,Brisan FROM EUput WHERE EUput.EksID='" & Replace(sWebMedicID, "'", "''") & "' AND EUput.EksID<>'' AND EUput.IID<>0", CursorLocationEnum.adUseClient, , CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly)
             Do While rsTemp.EOF = False
                 ' Rows already flagged keep their original VremeDelete.
-                If UCase(zrNz(rsTemp.Fields("Brisan").Value, "")) <> "D" Then
+                If UCase(zrNz("" & rsTemp.Fields("Brisan").Value, "")) <> "D" Then
                     sSQL = "UPDATE EUput SET Brisan='D',VremeDelete=" & zrSqlDate(Now(), SQLServer) & " WHERE IID=" & rsTemp.Fields("IID").Value
                     conn.Execute(sSQL)
                 End If
