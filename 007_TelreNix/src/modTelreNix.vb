@@ -58,8 +58,8 @@ Partial Module modTelreNix
 
         remoteEndPoint = New IPEndPoint(b_IP_address, CInt(g_RemotePort))
 
-        ' The socket is IPv4 only, so the chosen address must be IPv4 for the connect to succeed.
-        sender = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        ' The socket takes the family of the chosen address, IPv4 or IPv6.
+        sender = New Socket(b_IP_address.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
         WF(g_LogFile, Now & " ipHostInfo.HostName=" & ipHostInfo.HostName & " RemoteIP=" & g_RemoteIP & " RemotePort=" & g_RemotePort & " LocalIP=" & b_IP_address.ToString())
         sender.ReceiveTimeout = g_ReceiveAnswerTimeOut
         On Error Resume Next

@@ -1,7 +1,7 @@
 ' Stand-in for the lab peer (HL7 2.3.1 over TCP) that 007_TelreNix and 002_HELUPU send ORU^R01 results to.
-' Listens on 127.0.0.1, takes each framed message (VT ... FS CR), keeps it in a folder as NNNN.hl7 (one
-' segment a line) and answers with an ACK built from the message's MSH: "Message accepted" in MSH-15
-' (accept), plus "Message denied" in MSH-16 (partial), or "Message rejected" (refuse).
+' Listens on 127.0.0.1 (or the loopback address given), takes each framed message (VT ... FS CR), keeps
+' it in a folder as NNNN.hl7 (one segment a line) and answers with an ACK built from the message's MSH:
+' "Message accepted" in MSH-15 (accept), plus "Message denied" in MSH-16 (partial), or "Message rejected" (refuse).
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -14,13 +14,13 @@ Public Class LabPeerServer
     Private m_Count As Integer
     Public ReadOnly Property Mode As String
 
-    Public Sub New(port As Integer, folder As String, mode As String)
+    Public Sub New(port As Integer, folder As String, mode As String, Optional address As IPAddress = Nothing)
         m_Folder = folder
         Me.Mode = LCase(mode)
         If Me.Mode <> "accept" AndAlso Me.Mode <> "partial" AndAlso Me.Mode <> "refuse" Then Throw New ArgumentException("mode: accept, partial or refuse")
         Directory.CreateDirectory(folder)
         m_Count = Directory.GetFiles(folder, "*.hl7").Length
-        m_Listener = New TcpListener(IPAddress.Loopback, port)
+        m_Listener = New TcpListener(If(address, IPAddress.Loopback), port)
     End Sub
 
     Public Sub Start()

@@ -79,6 +79,22 @@ Public Class TelreNixTests
     End Sub
 
     <Fact>
+    Public Sub PeerAtAnIpv6AddressGetsTheMessage()
+        Pripremi("Marko")
+        g_RemoteIP = "::1"   ' RemoteIP=::1
+        Dim peer As New LabPeer.LabPeerServer(58007, Primljeno, "accept", Net.IPAddress.IPv6Loopback)
+        peer.Start()
+        Try
+            ObradamvTimera(Nothing, Nothing, New Timers.Timer)
+        Finally
+            peer.Stop()
+        End Try
+
+        Assert.Single(Poruke())
+        Assert.Equal("E", Scalar("TelreNix", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
+    End Sub
+
+    <Fact>
     Public Sub RefusingPeerGivesR()
         Pripremi("Marko")
         Tick("refuse")
