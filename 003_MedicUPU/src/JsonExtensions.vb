@@ -112,12 +112,14 @@ Public Module JsonExtensions
 
         Dim bUpdate As Boolean
         Dim sOldLekar As String
+        Dim bValidJMBG As Boolean
         bUpdate = False
         bExists = False
 
         ' The JMBG is used for lookup only when it is non-empty, is neither of the two placeholder
         ' values and passes CheckJMBG. Otherwise the doctor is matched by EksID alone.
-        If sJMBG <> "" And sJMBG <> "1111111111111" And sJMBG <> "0000000000000" And CheckJMBG(sJMBG, SQLServer) Then
+        bValidJMBG = sJMBG <> "" And sJMBG <> "1111111111111" And sJMBG <> "0000000000000" And CheckJMBG(sJMBG, SQLServer)
+        If bValidJMBG Then
             rs = zrGetRs(conn, "SELECT * FROM Lekar WHERE JMBG='" & Replace(sJMBG, "'", "''") & "'",
                          ADODB.CursorLocationEnum.adUseClient, 1, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, True)
             If rs.BOF Or rs.EOF Then
@@ -196,7 +198,7 @@ Public Module JsonExtensions
             ' Prefixing "" turns a Null field into text, so an empty argument counts as equal to a
             ' Null column and triggers no write.
             ' A row found by EksID keeps its JMBG unless the passed one is valid.
-            If "" & rs.Fields("JMBG").Value <> sJMBG And sJMBG <> "" And sJMBG <> "1111111111111" And sJMBG <> "0000000000000" And CheckJMBG(sJMBG, SQLServer) Then
+            If bValidJMBG And "" & rs.Fields("JMBG").Value <> sJMBG Then
                 rs.Fields("JMBG").Value = sJMBG
                 bUpdate = True
             End If

@@ -126,10 +126,12 @@ Module JsonExtensions
         bUpd = False
         bNewRecord = False
         Dim maxLekar As String
+        Dim bValidJMBG As Boolean
 
         ' An all-ones or all-zeros JMBG, or one failing CheckJMBG, is treated as absent, and the
         ' physician is then matched by EksID alone.
-        If sJMBG <> "" And sJMBG <> "1111111111111" And sJMBG <> "0000000000000" And CheckJMBG(sJMBG, SQLServer) Then
+        bValidJMBG = sJMBG <> "" And sJMBG <> "1111111111111" And sJMBG <> "0000000000000" And CheckJMBG(sJMBG, SQLServer)
+        If bValidJMBG Then
             rs = zrGetRs(conn, "SELECT * FROM Lekar WHERE JMBG='" & SqlTxt(sJMBG) & "'", ADODB.CursorLocationEnum.adUseClient, 1, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, True)
             If rs.BOF Or rs.EOF Then
                 rs.Close()
@@ -207,7 +209,7 @@ Module JsonExtensions
         End If
         If bNewRecord Then
             ' A row found by EksID keeps its JMBG unless the passed one is valid.
-            If "" & rs("JMBG").Value <> sJMBG And sJMBG <> "" And sJMBG <> "1111111111111" And sJMBG <> "0000000000000" And CheckJMBG(sJMBG, SQLServer) Then
+            If bValidJMBG And "" & rs("JMBG").Value <> sJMBG Then
                 rs("JMBG").Value = sJMBG
                 bUpd = True
             End If
