@@ -37,11 +37,12 @@ Public Class TelreNixTests
              euputIme, datumRodjenja)
     End Sub
 
-    ' One tick with the peer stand-in answering in the given mode ("" = nobody listening).
-    Private Sub Tick(mode As String)
+    ' One tick with the peer stand-in answering in the given mode ("" = nobody listening), on 127.0.0.1
+    ' or the given address.
+    Private Sub Tick(mode As String, Optional address As Net.IPAddress = Nothing)
         Dim peer As LabPeer.LabPeerServer = Nothing
         If mode <> "" Then
-            peer = New LabPeer.LabPeerServer(58007, Primljeno, mode)
+            peer = New LabPeer.LabPeerServer(58007, Primljeno, mode, address)
             peer.Start()
         End If
         Try
@@ -82,13 +83,7 @@ Public Class TelreNixTests
     Public Sub PeerAtAnIpv6AddressGetsTheMessage()
         Pripremi("Marko")
         g_RemoteIP = "::1"   ' RemoteIP=::1
-        Dim peer As New LabPeer.LabPeerServer(58007, Primljeno, "accept", Net.IPAddress.IPv6Loopback)
-        peer.Start()
-        Try
-            ObradamvTimera(Nothing, Nothing, New Timers.Timer)
-        Finally
-            peer.Stop()
-        End Try
+        Tick("accept", Net.IPAddress.IPv6Loopback)
 
         Assert.Single(Poruke())
         Assert.Equal("E", Scalar("TelreNix", "SELECT EksImpEks FROM PosetaAnaliza WHERE IID=7101"))
